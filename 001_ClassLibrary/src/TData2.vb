@@ -8,9 +8,7 @@ Public Class TData2
 
         Public Shared Sub SaveXML(ByVal SomeRandomClass As TValue, ByVal filename As String)
             Try
-                ' The serializer is built for the runtime type of Value, not for the wrapper
-                ' object that is written below.
-                Dim serializer As XmlSerializer = New XmlSerializer(SomeRandomClass.Value.GetType())
+                Dim serializer As XmlSerializer = New XmlSerializer(SomeRandomClass.GetType())
 
                 ' FileMode.Create replaces an existing file of the same name.
                 Using fileStream As FileStream = New FileStream(filename, FileMode.Create)
@@ -28,7 +26,13 @@ Public Class TData2
         Public Shared Function LoadXML(ByVal filename As String) As TValue
             ' Unlike SaveXML, errors here reach the caller. FileMode.Open throws when the file
             ' does not exist.
-            Dim serializer As XmlSerializer = New XmlSerializer(GetType(TValue))
+            ' The root element names the value class that SaveXML wrote.
+            Dim rootName As String
+            Using reader As Xml.XmlReader = Xml.XmlReader.Create(filename)
+                reader.MoveToContent()
+                rootName = reader.LocalName
+            End Using
+            Dim serializer As XmlSerializer = New XmlSerializer(GetType(TBaseData).GetNestedTypes().First(Function(t) t.Name = rootName))
             Dim loaded_class As TValue
 
             Using fileStream As FileStream = New FileStream(filename, FileMode.Open)

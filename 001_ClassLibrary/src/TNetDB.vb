@@ -75,7 +75,24 @@ Public Class TNetDB
 
 
     Public Function GetPartTable(ByVal SelectCommand As String) As DataTable
-        Return Nothing
+        Return FillTable(New SqlCommand(SelectCommand, m_Connection))
+    End Function
+
+    Private Shared Function QuoteTable(ByVal TableName As String) As String
+        Return "[" & Replace(TableName, "]", "]]") & "]"
+    End Function
+
+    Private Function IdCommand(ByVal Command As String, ByVal Id As Object) As SqlCommand
+        Dim IdSelect As New SqlCommand(Command, m_Connection)
+        IdSelect.Parameters.AddWithValue("@id", Id)
+        Return IdSelect
+    End Function
+
+    Private Shared Function FillTable(ByVal SelectCommand As SqlCommand) As DataTable
+        Dim ReturnValue As New DataTable
+        Dim Adapter As New SqlDataAdapter(SelectCommand)
+        Adapter.Fill(ReturnValue)
+        Return ReturnValue
     End Function
 
 
@@ -83,19 +100,25 @@ Public Class TNetDB
     ' Datasatz sperren zum Editieren
     '
     Public Sub LockRecord(ByVal TableName As String, ByVal id As Long)
-
+        ' The update lock is held until UnLockRecord ends the transaction.
+        Dim Begin As New SqlCommand("BEGIN TRANSACTION", m_Connection)
+        Begin.ExecuteNonQuery()
+        IdCommand("select * from " & QuoteTable(TableName) & " with (UPDLOCK, ROWLOCK) where [id]=@id", id).ExecuteNonQuery()
     End Sub
     '
     ' Datasatz freigeben zum Editieren
     '
     Public Sub UnLockRecord(ByVal TableName As String, ByVal ud As Long)
-
+        Dim Commit As New SqlCommand("COMMIT TRANSACTION", m_Connection)
+        Commit.ExecuteNonQuery()
     End Sub
     '
     ' datensatz zurück liefern
     '
     Public Function GetEntry(ByVal TableName As String, ByVal Id As Long) As DataRow
-        Return Nothing
+        Dim Entry As DataTable = FillTable(IdCommand("select * from " & QuoteTable(TableName) & " where [id]=@id", Id))
+        If Entry.Rows.Count = 0 Then Return Nothing
+        Return Entry.Rows(0)
     End Function
     '
     'nächsten datensatz suchen zuerst mit Lastitem null, das erste item mit nextitem abfragen
@@ -103,7 +126,15 @@ Public Class TNetDB
     'ähnlich einem DataReader
     '
     Public Function GetNextEntry(ByVal TableName As Object, ByVal LastItem As Object, ByRef NextItem As Object) As DataRow
-        Return Nothing
+        Dim Command As String = "select top 1 * from " & QuoteTable(TableName)
+        If LastItem IsNot Nothing Then Command &= " where [id]>@id"
+        Dim Entry As DataTable = FillTable(IdCommand(Command & " order by [id]", If(LastItem, DBNull.Value)))
+        If Entry.Rows.Count = 0 Then
+            NextItem = Nothing
+            Return Nothing
+        End If
+        NextItem = Entry.Rows(0)("id")
+        Return Entry.Rows(0)
     End Function
 
 
