@@ -503,6 +503,7 @@ Public Class TCrystalWindow
             If RptName <> "" Then
                 Dim sreport As String = RptName
                 RptName = RptPath & "/" & RptName & ".rpt"
+                ReadTabellen()
 
 
                 ExportTabellen = IniFile.GetSectionLines(sreport)
@@ -928,6 +929,7 @@ Public Class TCrystalWindow
                     End Select
 
                     DiscreteValue.Value = fieldvalue
+                    manyValues = New CrystalDecisions.Shared.ParameterValues
                     manyValues.Add(DiscreteValue)
                     oparam.ApplyCurrentValues(manyValues)
                 Catch ex As Exception

@@ -20,8 +20,9 @@ Public Class TIniFile
         Dim ret As Boolean = False
 
         Try
-            ' The extension test ignores case, so a name such as "App.INI" is kept as it is.
-            If IniName.ToLower.EndsWith(".ini") = False Then
+            ' Only a name without an extension gets ".ini", so "App.INI" and a language file
+            ' such as "Auftrag.lng" are kept as they are.
+            If Path.GetExtension(IniName) = "" Then
                 IniName = IniName & ".ini"
             End If
             Dim FullPfadName As String
