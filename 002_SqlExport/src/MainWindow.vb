@@ -9,7 +9,7 @@ Public Class MainWindow
     Private export As New TSqlExport.DoExportClass
     Private AutoStartExport As Boolean = False
     Private SystemCurrency As String
-    Private CurrencyFaktor As Double
+    Private CurrencyFaktor As Double = 100
     Public Shared Event DoAusgabeDebug(ByVal str As String)
     Public Shared Sub AusgabeDebug(ByVal Str As String)
         RaiseEvent DoAusgabeDebug(Str)
@@ -87,6 +87,7 @@ Public Class MainWindow
         Catch ex As Exception
         End Try
         LogFile = New IO.StreamWriter("var/log/posexport.log", True)
+        LogFile.AutoFlush = True
     End Sub
     Private Sub CloseLogFile()
         LogFile.Close()
@@ -149,8 +150,8 @@ Public Class MainWindow
             fileDialog.Title = "Bitte beliebige Datei im Datenpfad wühlen (z.B. office.exe)"
             result = fileDialog.ShowDialog(Me)
             If result = System.Windows.Forms.DialogResult.OK Then
-                If fileDialog.FileName.Contains("\") Then
-                    iLastSlash = fileDialog.FileName.LastIndexOf("\")
+                If fileDialog.FileName.IndexOfAny({"\"c, "/"c}) >= 0 Then
+                    iLastSlash = fileDialog.FileName.LastIndexOfAny({"\"c, "/"c})
                     ' Mid is 1-based, so a length of iLastSlash drops the last backslash and the
                     ' file name. "C:\pos\office.exe" gives index 6 and the folder "C:\pos".
                     str = Mid(fileDialog.FileName, 1, iLastSlash)
