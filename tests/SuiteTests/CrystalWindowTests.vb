@@ -6,10 +6,7 @@ Imports System.Drawing.Printing
 Imports CrystalDecisions.Windows.Forms
 
 Public Class CrystalWindowTests
-    Implements IDisposable
-
-    Private ReadOnly OldDirectory As String = Environment.CurrentDirectory
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "crystal_" & Guid.NewGuid().ToString("N"))
+    Inherits TestEnvironment
 
     Private Const KundenRpt As String =
         "table Kunden_txt" & vbLf & "field Nr int32sfield" & vbLf & "field Name stringfield" & vbLf & "field Aktiv booleanfield"
@@ -18,12 +15,6 @@ Public Class CrystalWindowTests
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Folder, "rpt"))
         Directory.CreateDirectory(Path.Combine(Folder, "var"))
-        Environment.CurrentDirectory = Folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.CurrentDirectory = OldDirectory
-        Directory.Delete(Folder, True)
     End Sub
 
     ''' <summary>Writes rpt/&lt;name&gt;.rpt and rpt/&lt;name&gt;.ini (Settings report=&lt;name&gt; plus the given sections).</summary>

@@ -9,20 +9,7 @@ Imports System.Threading
 Imports SqlExport
 
 Public Class ExcelTests
-    Implements IDisposable
-
-    Private ReadOnly OldDirectory As String = Environment.CurrentDirectory
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "excel_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(Folder)
-        Environment.CurrentDirectory = Folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.CurrentDirectory = OldDirectory
-        Directory.Delete(Folder, True)
-    End Sub
+    Inherits TestEnvironment
 
 #Region "Driving the windows"
 

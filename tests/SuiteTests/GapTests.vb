@@ -60,11 +60,7 @@ Public Class GapTests
         Assert.All(Dongle.DongleInfo.CounterValue, Sub(c) Assert.Equal(0, c))
         Assert.All(Dongle.DongleInfo.OptionValue, Sub(o) Assert.Equal(0, o))
         Assert.False(Dongle.DongleInfo.IsDemo)
-        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        Listener.Start()
-        Dim FreePort As Integer = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
-        Listener.Stop()
-        Assert.False(New TDongle().ReadDongleInfo("127.0.0.1", FreePort))
+        Assert.False(New TDongle().ReadDongleInfo("127.0.0.1", TestEnvironment.FreePort))
     End Sub
 
     <Fact>

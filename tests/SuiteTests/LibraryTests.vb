@@ -7,30 +7,18 @@ Imports System.Threading
 Imports System.Xml.Serialization
 
 Public Class LibraryTests
-    Implements IDisposable
+    Inherits TestEnvironment
 
-    Private ReadOnly OldDirectory As String = Environment.CurrentDirectory
     Private ReadOnly OldCulture As CultureInfo = Thread.CurrentThread.CurrentCulture
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "library_" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
-        Directory.CreateDirectory(Folder)
-        Environment.CurrentDirectory = Folder
         Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         Thread.CurrentThread.CurrentCulture = OldCulture
-        Environment.CurrentDirectory = OldDirectory
-        Directory.Delete(Folder, True)
+        MyBase.Dispose()
     End Sub
-
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-    End Function
 
     ''' <summary>Decodes the base64 body of the MIME part whose headers contain header.</summary>
     Private Shared Function Base64Part(message As String, header As String) As Byte()

@@ -26,6 +26,14 @@ Public Class TestEnvironment
         Return FullName
     End Function
 
+    ''' <summary>A port on 127.0.0.1 where nothing listens.</summary>
+    Public Shared Function FreePort() As Integer
+        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Listener.Start()
+        FreePort = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
+        Listener.Stop()
+    End Function
+
     ''' <summary>A database name no other test uses.</summary>
     Public Shared Function NewDatabaseName() As String
         Return "t" & Guid.NewGuid.ToString("N").Substring(0, 12)
@@ -50,7 +58,7 @@ Public Class TestEnvironment
         Return If(File.Exists(LogName), File.ReadAllText(LogName), "")
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Environment.CurrentDirectory = m_OldFolder
         Try
             Directory.Delete(Folder, True)
