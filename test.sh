@@ -21,8 +21,9 @@ pids+=($!)
 mono stubs/LicenceServer/bin/Debug/net48/LicenceServerStub.exe 14301 >"$work/licence.log" 2>&1 &
 pids+=($!)
 # The report tests print on a CUPS queue named PDF (Debian's cups-pdf).
-if ! lpstat -r >/dev/null 2>&1; then cupsd; fi
-for _ in $(seq 50); do lpstat -r >/dev/null 2>&1 && break; sleep 0.2; done
+running() { lpstat -r 2>/dev/null | grep -q "is running"; }
+running || cupsd
+for _ in $(seq 50); do running && break; sleep 0.2; done
 lpstat -p PDF >/dev/null 2>&1 || lpadmin -p PDF -v cups-pdf:/ -E -m lsb/usr/cups-pdf/CUPS-PDF_opt.ppd || exit 1
 for port in 14333 14301; do
   for _ in $(seq 50); do (echo >/dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.2; done
