@@ -25,7 +25,7 @@ Public Class TDatabase
     ''' <summary>
     ''' A closing bracket is doubled, so a]b becomes [a]b]].
     ''' </summary>
-    Private Shared Function QuoteName(ByVal Name As String) As String
+    Public Shared Function QuoteName(ByVal Name As String) As String
         Return "[" & Replace(Name, "]", "]]") & "]"
     End Function
 

@@ -78,10 +78,6 @@ Public Class TNetDB
         Return FillTable(New SqlCommand(SelectCommand, m_Connection))
     End Function
 
-    Private Shared Function QuoteTable(ByVal TableName As String) As String
-        Return "[" & Replace(TableName, "]", "]]") & "]"
-    End Function
-
     Private Function IdCommand(ByVal Command As String, ByVal Id As Object) As SqlCommand
         Dim IdSelect As New SqlCommand(Command, m_Connection)
         IdSelect.Parameters.AddWithValue("@id", Id)
@@ -103,7 +99,7 @@ Public Class TNetDB
         ' The update lock is held until UnLockRecord ends the transaction.
         Dim Begin As New SqlCommand("BEGIN TRANSACTION", m_Connection)
         Begin.ExecuteNonQuery()
-        IdCommand("select * from " & QuoteTable(TableName) & " with (UPDLOCK, ROWLOCK) where [id]=@id", id).ExecuteNonQuery()
+        IdCommand("select * from " & TDatabase.QuoteName(TableName) & " with (UPDLOCK, ROWLOCK) where [id]=@id", id).ExecuteNonQuery()
     End Sub
     '
     ' Datasatz freigeben zum Editieren
@@ -116,7 +112,7 @@ Public Class TNetDB
     ' datensatz zurück liefern
     '
     Public Function GetEntry(ByVal TableName As String, ByVal Id As Long) As DataRow
-        Dim Entry As DataTable = FillTable(IdCommand("select * from " & QuoteTable(TableName) & " where [id]=@id", Id))
+        Dim Entry As DataTable = FillTable(IdCommand("select * from " & TDatabase.QuoteName(TableName) & " where [id]=@id", Id))
         If Entry.Rows.Count = 0 Then Return Nothing
         Return Entry.Rows(0)
     End Function
@@ -126,7 +122,7 @@ Public Class TNetDB
     'ähnlich einem DataReader
     '
     Public Function GetNextEntry(ByVal TableName As Object, ByVal LastItem As Object, ByRef NextItem As Object) As DataRow
-        Dim Command As String = "select top 1 * from " & QuoteTable(TableName)
+        Dim Command As String = "select top 1 * from " & TDatabase.QuoteName(TableName)
         If LastItem IsNot Nothing Then Command &= " where [id]>@id"
         Dim Entry As DataTable = FillTable(IdCommand(Command & " order by [id]", If(LastItem, DBNull.Value)))
         If Entry.Rows.Count = 0 Then
