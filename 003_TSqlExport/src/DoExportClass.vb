@@ -126,10 +126,6 @@ Public Class DoExportClass
         Return Convert.ToString(Value, Culture)
     End Function
 
-    Private Shared Function QuoteName(ByVal Name As String) As String
-        Return "[" & Replace(Name, "]", "]]") & "]"
-    End Function
-
     Private Shared Function NewCommand(ByVal Connection As SqlConnection, ByVal Sql As String, ByVal ParamArray Values() As Object) As SqlCommand
         Dim Command As New SqlCommand(Sql, Connection)
         For i As Integer = 0 To Values.Length - 1
@@ -174,12 +170,12 @@ Public Class DoExportClass
                     End While
                 End Using
                 If Existing.Count = 0 Then
-                    NewCommand(Connection, "CREATE TABLE " & QuoteName(TableName) & " (" & String.Join(", ", Table.Columns.Select(Function(c) QuoteName(c) & " NVARCHAR(4000)")) & ")").ExecuteNonQuery()
+                    NewCommand(Connection, "CREATE TABLE " & TDatabase.QuoteName(TableName) & " (" & String.Join(", ", Table.Columns.Select(Function(c) TDatabase.QuoteName(c) & " NVARCHAR(4000)")) & ")").ExecuteNonQuery()
                     Existing.AddRange(Table.Columns.Select(Function(c) c.ToLower))
                 ElseIf Not KeepColumns Then
                     For Each Column As String In Table.Columns
                         If Not Existing.Contains(Column.ToLower) Then
-                            NewCommand(Connection, "ALTER TABLE " & QuoteName(TableName) & " ADD " & QuoteName(Column) & " NVARCHAR(4000)").ExecuteNonQuery()
+                            NewCommand(Connection, "ALTER TABLE " & TDatabase.QuoteName(TableName) & " ADD " & TDatabase.QuoteName(Column) & " NVARCHAR(4000)").ExecuteNonQuery()
                             Existing.Add(Column.ToLower)
                         End If
                     Next
@@ -189,21 +185,23 @@ Public Class DoExportClass
                 ' A run replaces the rows of an earlier run for the same mandant, outlet and day.
                 Dim First As Dictionary(Of String, Object) = Table.Rows(0)
                 If Existing.Contains("mandant") AndAlso Existing.Contains("outlet") Then
-                    Dim Delete As String = "DELETE FROM " & QuoteName(TableName) & " WHERE [mandant]=@p0 AND [outlet]=@p1"
-                    For Each Day As String In Table.Dates
-                        If Not Existing.Contains(DateColumn) Then
-                            NewCommand(Connection, Delete, CStr(First("mandant")), CStr(First("outlet"))).ExecuteNonQuery()
-                        ElseIf Day = "" Then
-                            NewCommand(Connection, Delete & " AND [date] IS NULL", CStr(First("mandant")), CStr(First("outlet"))).ExecuteNonQuery()
-                        Else
-                            NewCommand(Connection, Delete & " AND [date]=@p2", CStr(First("mandant")), CStr(First("outlet")), Day).ExecuteNonQuery()
-                        End If
-                    Next
+                    Dim Delete As String = "DELETE FROM " & TDatabase.QuoteName(TableName) & " WHERE [mandant]=@p0 AND [outlet]=@p1"
+                    If Not Existing.Contains(DateColumn) Then
+                        NewCommand(Connection, Delete, CStr(First("mandant")), CStr(First("outlet"))).ExecuteNonQuery()
+                    Else
+                        For Each Day As String In Table.Dates
+                            If Day = "" Then
+                                NewCommand(Connection, Delete & " AND [date] IS NULL", CStr(First("mandant")), CStr(First("outlet"))).ExecuteNonQuery()
+                            Else
+                                NewCommand(Connection, Delete & " AND [date]=@p2", CStr(First("mandant")), CStr(First("outlet")), Day).ExecuteNonQuery()
+                            End If
+                        Next
+                    End If
                 End If
 
                 For Each Row As Dictionary(Of String, Object) In Table.Rows
                     Dim RowColumns As List(Of String) = Columns.Where(Function(c) Row.ContainsKey(c)).ToList
-                    Dim Insert As String = "INSERT INTO " & QuoteName(TableName) & " (" & String.Join(",", RowColumns.Select(AddressOf QuoteName)) & ") VALUES (" & String.Join(",", RowColumns.Select(Function(c, i) "@p" & i)) & ")"
+                    Dim Insert As String = "INSERT INTO " & TDatabase.QuoteName(TableName) & " (" & String.Join(",", RowColumns.Select(AddressOf TDatabase.QuoteName)) & ") VALUES (" & String.Join(",", RowColumns.Select(Function(c, i) "@p" & i)) & ")"
                     NewCommand(Connection, Insert, RowColumns.Select(Function(c) CObj(FormatValue(c, Row(c), CultureInfo.InvariantCulture))).ToArray).ExecuteNonQuery()
                 Next
                 RowCount += Table.Rows.Count
