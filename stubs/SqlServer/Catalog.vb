@@ -84,6 +84,15 @@ Friend Module Catalog
         End Using
     End Function
 
+    ''' <summary>One query on the master file, under the catalog's lock.</summary>
+    Private Function MasterRows(ByVal sql As String, ByVal ParamArray args() As Object) As List(Of Object())
+        SyncLock Gate
+            Using c As DbConnection = Sqlite.Open(MasterFile)
+                Return Rows(c, sql, args)
+            End Using
+        End SyncLock
+    End Function
+
     Private Function Stamp() As String
         Return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
     End Function
@@ -115,22 +124,14 @@ Friend Module Catalog
 
     ''' <summary>The database's name as created, or Nothing when there is none of that name.</summary>
     Public Function FindDatabase(ByVal name As String) As String
-        SyncLock Gate
-            Using c As DbConnection = Sqlite.Open(MasterFile)
-                Dim found As List(Of Object()) = Rows(c, "SELECT name FROM sqlserverstub_databases WHERE name = @p0", name)
-                Return If(found.Count = 0, Nothing, CStr(found(0)(0)))
-            End Using
-        End SyncLock
+        Dim found As List(Of Object()) = MasterRows("SELECT name FROM sqlserverstub_databases WHERE name = @p0", name)
+        Return If(found.Count = 0, Nothing, CStr(found(0)(0)))
     End Function
 
     Public Function FileOf(ByVal name As String) As String
-        SyncLock Gate
-            Using c As DbConnection = Sqlite.Open(MasterFile)
-                Dim found As List(Of Object()) = Rows(c, "SELECT file FROM sqlserverstub_databases WHERE name = @p0", name)
-                If found.Count = 0 Then Throw New StubError(911, "Database '" & name & "' does not exist. Make sure that the name is entered correctly.")
-                Return Path.Combine(Folder, CStr(found(0)(0)))
-            End Using
-        End SyncLock
+        Dim found As List(Of Object()) = MasterRows("SELECT file FROM sqlserverstub_databases WHERE name = @p0", name)
+        If found.Count = 0 Then Throw New StubError(911, "Database '" & name & "' does not exist. Make sure that the name is entered correctly.")
+        Return Path.Combine(Folder, CStr(found(0)(0)))
     End Function
 
     Public Sub CreateDatabase(ByVal name As String)
@@ -155,11 +156,7 @@ Friend Module Catalog
     End Sub
 
     Public Function CheckLogin(ByVal name As String, ByVal password As String) As Boolean
-        SyncLock Gate
-            Using c As DbConnection = Sqlite.Open(MasterFile)
-                Return Rows(c, "SELECT 1 FROM sqlserverstub_logins WHERE name = @p0 AND password_hash = @p1", name, Hash(password)).Count > 0
-            End Using
-        End SyncLock
+        Return MasterRows("SELECT 1 FROM sqlserverstub_logins WHERE name = @p0 AND password_hash = @p1", name, Hash(password)).Count > 0
     End Function
 
     Public Sub CreateLogin(ByVal name As String, ByVal password As String)
@@ -201,28 +198,16 @@ Friend Module Catalog
 
     ''' <summary>Rows for sys.databases: name, database_id, create_date.</summary>
     Public Function Databases() As List(Of Object())
-        SyncLock Gate
-            Using c As DbConnection = Sqlite.Open(MasterFile)
-                Return Rows(c, "SELECT name, database_id, create_date FROM sqlserverstub_databases ORDER BY database_id")
-            End Using
-        End SyncLock
+        Return MasterRows("SELECT name, database_id, create_date FROM sqlserverstub_databases ORDER BY database_id")
     End Function
 
     ''' <summary>Rows for sys.syslogins: name, createdate, dbname.</summary>
     Public Function Logins() As List(Of Object())
-        SyncLock Gate
-            Using c As DbConnection = Sqlite.Open(MasterFile)
-                Return Rows(c, "SELECT name, createdate, dbname FROM sqlserverstub_logins ORDER BY name")
-            End Using
-        End SyncLock
+        Return MasterRows("SELECT name, createdate, dbname FROM sqlserverstub_logins ORDER BY name")
     End Function
 
     ''' <summary>Rows for sys.database_principals: name, principal_id, type, type_desc.</summary>
     Public Function Principals(ByVal database As String) As List(Of Object())
-        SyncLock Gate
-            Using c As DbConnection = Sqlite.Open(MasterFile)
-                Return Rows(c, "SELECT name, principal_id, type, type_desc FROM sqlserverstub_principals WHERE database_name = @p0 ORDER BY principal_id", database)
-            End Using
-        End SyncLock
+        Return MasterRows("SELECT name, principal_id, type, type_desc FROM sqlserverstub_principals WHERE database_name = @p0 ORDER BY principal_id", database)
     End Function
 End Module
