@@ -1,7 +1,7 @@
 ' Stand-in for Excel's interop assembly (Microsoft.Office.Interop.Excel), written for this project
 ' because Excel cannot run here and no package registry here serves the assembly. It holds only the
 ' members DatFileToExcel.Excel_Btn_Click uses. The cells are kept in memory, and since the program
-' leaves the workbook open for the user, every change rewrites the active sheet to Book<n>.csv in
+' leaves the workbook open for the user, every value set rewrites the active sheet to Book<n>.csv in
 ' the working folder (";" between cells) so that what Excel would show can be read.
 Imports System.IO
 Imports System.Text
@@ -99,7 +99,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Friend Sub New(ByVal Sheet As Worksheet)
             Me.Sheet = Sheet
-            Font = New Font(Sheet)
         End Sub
 
         Public Property Value As Object
@@ -112,27 +111,12 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        Public ReadOnly Property Font As Font
+        Public ReadOnly Property Font As New Font
     End Class
 
     Public Class Font
-        Private ReadOnly Sheet As Worksheet
-        Private BoldValue As Object = False
-
-        Friend Sub New(ByVal Sheet As Worksheet)
-            Me.Sheet = Sheet
-        End Sub
-
-        ' Bold does not show in a csv file, but it is a change, so the sheet is written as well.
-        Public Property Bold As Object
-            Get
-                Return BoldValue
-            End Get
-            Set(ByVal NewValue As Object)
-                BoldValue = NewValue
-                Sheet.WriteCsv()
-            End Set
-        End Property
+        ' Bold does not show in the csv file, so setting it writes nothing.
+        Public Property Bold As Object = False
     End Class
 
 End Namespace
