@@ -6,6 +6,10 @@
 ' starting with "#" are skipped, keywords ignore case:
 '   table <name>                 a table of the report
 '   field <name> <valuetype>     a field of the table above it
+'   source <file>                the text data source of the table above it, as a report stores
+'                                it: ';'-separated, first line the column names, code page 850
+'                                (UTF-8 where the file starts with a byte order mark); the path is
+'                                relative to the working folder
 '   parameter <name> <valuetype> a parameter field
 '   formula <name> <text>        a formula field; the rest of the line is its text
 '   subreport <file>             a subreport, a .rpt file of this format (relative to this file)
@@ -95,6 +99,10 @@ Namespace CrystalDecisions.CrystalReports.Engine
                         Need(parts, 3, where)
                         If current Is Nothing Then Throw New InvalidDataException(where & "field before any table")
                         current.Fields.Add(New FieldDefinition(parts(1), ParseType(parts(2), where)))
+                    Case "source"
+                        Need(parts, 2, where)
+                        If current Is Nothing Then Throw New InvalidDataException(where & "source before any table")
+                        current.Source = line.Substring(parts(0).Length).Trim()
                     Case "parameter"
                         Need(parts, 3, where)
                         definition.ParameterFields.Add(New ParameterFieldDefinition(parts(1), ParseType(parts(2), where)))
@@ -145,13 +153,14 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Function
 
         ''' <summary>
-        ''' Reads the rows of every table given a SQL Server through ApplyLogOnInfo, in this report
-        ''' and its subreports, and drops the current parameter values.
+        ''' Reads the rows of every table given a SQL Server through ApplyLogOnInfo, or else, when
+        ''' it was given no SetDataSource either, of its own source file, in this report and its
+        ''' subreports, and drops the current parameter values.
         ''' </summary>
         Public Sub Refresh()
             CheckLoaded()
             For Each t As Table In m_Database.Tables
-                t.ReadFromServer()
+                t.ReadRows()
             Next
             For Each p As ParameterFieldDefinition In m_DataDefinition.ParameterFields
                 p.ApplyCurrentValues(New ParameterValues)
@@ -275,6 +284,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
     Public Class Table
         Private m_Rows As DataTable
         Private m_Server As ConnectionInfo
+        Private m_HasDataSource As Boolean
 
         Friend Sub New(ByVal name As String)
             Me.Name = name
@@ -283,11 +293,13 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public ReadOnly Property Name As String
         Public ReadOnly Property Fields As New FieldDefinitions
         Public Property LogOnInfo As New TableLogOnInfo
+        Friend Property Source As String = ""
 
         ''' <summary>Keeps the rows; they are shown under the fields of the same name.</summary>
         Public Sub SetDataSource(ByVal dataTable As DataTable)
             m_Rows = dataTable
             m_Server = Nothing
+            m_HasDataSource = True
         End Sub
 
         ''' <summary>From now on Refresh reads the rows from that SQL Server (SELECT * FROM [table]).</summary>
@@ -296,8 +308,11 @@ Namespace CrystalDecisions.CrystalReports.Engine
             m_Server = logOnInfo.ConnectionInfo
         End Sub
 
-        Friend Sub ReadFromServer()
-            If m_Server Is Nothing Then Return
+        Friend Sub ReadRows()
+            If m_Server Is Nothing Then
+                If Not m_HasDataSource AndAlso Source <> "" Then m_Rows = ReadSource()
+                Return
+            End If
             Dim builder As New System.Data.SqlClient.SqlConnectionStringBuilder()
             builder.DataSource = m_Server.ServerName
             If m_Server.DatabaseName <> "" Then builder.InitialCatalog = m_Server.DatabaseName
@@ -315,6 +330,24 @@ Namespace CrystalDecisions.CrystalReports.Engine
             End Using
             m_Rows = result
         End Sub
+
+        ''' <summary>The rows of the source file, all values text; a line's missing fields stay empty.</summary>
+        Private Function ReadSource() As DataTable
+            Dim result As New DataTable(Name)
+            Using reader As New StreamReader(Source, Encoding.GetEncoding(850), True)
+                Dim line As String = reader.ReadLine()
+                If line Is Nothing Then Return result
+                For Each column In line.Split(";"c)
+                    result.Columns.Add(column.Trim())
+                Next
+                line = reader.ReadLine()
+                Do While line IsNot Nothing
+                    If line <> "" Then result.Rows.Add(line.Split(";"c).Take(result.Columns.Count).ToArray())
+                    line = reader.ReadLine()
+                Loop
+            End Using
+            Return result
+        End Function
 
         Friend Sub Render(ByVal sb As StringBuilder)
             sb.AppendLine("Table " & Name)

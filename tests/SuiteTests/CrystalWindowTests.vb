@@ -80,18 +80,20 @@ Public Class CrystalWindowTests
     End Sub
 
     <Fact>
-    Public Sub ShowMaintanceDataReport_WritesTheDatEntriesAndOpensTheReport()
+    Public Sub ShowMaintanceDataReport_ShowsTheDatEntriesThroughTheReportsListFile()
         Directory.CreateDirectory("usr/data")
-        File.WriteAllLines("usr/data/artikel.dat", {"Nr=1" & vbTab & "Name=Schraube", "Name=Mutter;M6" & vbTab & "Nr=2"})
-        WriteReport("Stamm", "table Artikel_txt" & vbLf & "field Nr int32sfield" & vbLf & "field Name stringfield",
+        File.WriteAllLines("usr/data/artikel.dat", {"Nr=1" & vbTab & "Name=Schraube", "Name=Mutter;Größe M6" & vbTab & "Nr=2"})
+        ' The report reads its table from its own data source, the list file that the window writes.
+        WriteReport("Stamm", "table Artikel_txt" & vbLf & "field Nr int32sfield" & vbLf & "field Name stringfield" & vbLf & "source var/Artikel.txt",
                     "[Stamm]" & vbLf & "Artikel=Nr;Name")
+        Dim window = NewWindow()
+        window.DirectDataBaseReport = True
         Dim shown As String = Nothing
 
-        Dim opened = WhileShown(Sub() NewWindow().ShowMaintanceDataReport("rpt/Stamm.ini"), Sub(w) shown = ShownText(w))
+        Assert.True(WhileShown(Sub() window.ShowMaintanceDataReport("rpt/Stamm.ini"), Sub(w) shown = ShownText(w)))
 
-        Assert.Equal({"Nr;Name", "1;Schraube", "2;Mutter:M6"}, File.ReadAllLines("var/Artikel.txt"))
-        Assert.True(opened)
-        Assert.Contains("Table Artikel_txt", shown)
+        Assert.Equal({"Nr;Name", "1;Schraube", "2;Mutter:Größe M6"}, File.ReadAllLines("var/Artikel.txt", Text.Encoding.GetEncoding(850)))
+        Assert.Contains("1 | Schraube" & vbCrLf & "  2 | Mutter:Größe M6" & vbCrLf & "  (2 rows)", shown)
     End Sub
 
     <Fact>
