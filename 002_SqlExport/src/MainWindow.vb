@@ -24,6 +24,7 @@ Public Class MainWindow
         ' All date and number text in this form is formatted and parsed with German rules,
         ' independent of the Windows settings.
         Application.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
+        Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
 
         SQLServerToolStripMenuItem.Checked = True
         GDPDUToolStripMenuItem.Checked = False

@@ -264,6 +264,29 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub FormatNumberScreen_PreviewsTheNumberUnderTheWindowsGermanRules()
+        Dim seen As New List(Of String)
+
+        RunUi(Sub(main)
+                  ' Load runs as when the window is shown; showing it would read the runner's
+                  ' command line.
+                  main.GetType().GetMethod("OnLoad", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {EventArgs.Empty})
+                  ClickMainMenu(main, "TestToolStripMenuItem")
+              End Sub,
+              Sub(screen)
+                  Dim preview = screen.Controls("PreviewWert")
+                  screen.Controls("TestWert").Text = "1234,5"
+                  screen.Controls("FormatString").Text = "#,##0.000"
+                  seen.Add(preview.Text)
+                  screen.Controls("TestWert").Text = "abc"
+                  seen.Add(preview.Text)
+                  Find(Of Button)(screen, "Accept_Btn").PerformClick()
+              End Sub)
+
+        Assert.Equal({"1.234,500", "Zahl oder Konvertierung fehlerhaft"}, seen)
+    End Sub
+
+    <Fact>
     Public Sub SelectPath_TakesTheFolderOfTheChosenFileAndItsOutletAndMandant()
         Directory.CreateDirectory("pos/etc")
         File.WriteAllText("pos/etc/outlets.ini", "[settings]" & vbLf & "outlet = 12" & vbLf & "mandant = 3" & vbLf)

@@ -1,4 +1,4 @@
-' Tests of the ClassLibrary helpers and SqlExport's FormatNumberScreen as a caller uses them. Each
+' Tests of the ClassLibrary helpers as a caller uses them. Each
 ' test runs in its own temp folder, which is the working directory meanwhile, under de-DE.
 Imports System.Globalization
 Imports System.Net
@@ -153,29 +153,6 @@ Public Class LibraryTests
         Assert.True(number.AsBoolean())
         Assert.False(New TData.TBaseData.TInteger(0).AsBoolean())
         Assert.Throws(Of Exception)(Function() number.AsDateTime())
-    End Sub
-
-    <Fact>
-    Public Sub FormatNumberScreen_PreviewsTheFormattedNumber()
-        Dim screen As New SqlExport.FormatNumberScreen
-        Dim seen As New List(Of String)
-        Using timer As New Windows.Forms.Timer With {.Interval = 200}
-            AddHandler timer.Tick,
-                Sub()
-                    timer.Stop()
-                    Dim preview = screen.Controls("PreviewWert")
-                    seen.Add(preview.Text)
-                    screen.Controls("TestWert").Text = "1234,5"
-                    screen.Controls("FormatString").Text = "#,##0.000"
-                    seen.Add(preview.Text)
-                    screen.Controls("TestWert").Text = "zwölf"
-                    seen.Add(preview.Text)
-                    CType(screen.Controls("Accept_Btn"), Button).PerformClick()
-                End Sub
-            timer.Start()
-            Assert.Equal(DialogResult.OK, screen.ShowDialog())
-        End Using
-        Assert.Equal({"123456789,12", "1.234,500", "Zahl oder Konvertierung fehlerhaft"}, seen)
     End Sub
 
     <Fact>
