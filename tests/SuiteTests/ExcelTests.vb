@@ -275,6 +275,7 @@ Public Class ExcelTests
               End Sub,
               Sub(screen)
                   Dim preview = screen.Controls("PreviewWert")
+                  seen.Add(preview.Text)
                   screen.Controls("TestWert").Text = "1234,5"
                   screen.Controls("FormatString").Text = "#,##0.000"
                   seen.Add(preview.Text)
@@ -283,7 +284,7 @@ Public Class ExcelTests
                   Find(Of Button)(screen, "Accept_Btn").PerformClick()
               End Sub)
 
-        Assert.Equal({"1.234,500", "Zahl oder Konvertierung fehlerhaft"}, seen)
+        Assert.Equal({"123456789,12", "1.234,500", "Zahl oder Konvertierung fehlerhaft"}, seen)
     End Sub
 
     <Fact>
