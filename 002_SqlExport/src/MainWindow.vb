@@ -73,7 +73,7 @@ Public Class MainWindow
                 InitLogFile()
             End If
             LogFile.WriteLine(Text)
-            LogWindow.Text &= Text & vbCr
+            LogWindow.Text &= Text & vbLf
             LogWindow.Focus()
             ' Moves the caret to the end so that ScrollToCaret keeps the newest line visible.
             LogWindow.SelectionStart = LogWindow.Text.Length - 1
