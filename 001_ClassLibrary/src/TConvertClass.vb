@@ -29,16 +29,16 @@ Public Class TConvertClass
 #Region "       strings"
 #Region "           generic"
     ''' <summary>
-    ''' Chooses the converter by the runtime type of DefaultValue; GetType.ToString gives full names
-    ''' such as "System.Int32". For any other type a message box appears and the default (or New T)
-    ''' is returned.
+    ''' Chooses the converter by the runtime type of DefaultValue, or of New T when DefaultValue is
+    ''' Nothing; GetType.ToString gives full names such as "System.Int32". For any other type a
+    ''' message box appears and the default (or New T) is returned.
     ''' </summary>
     Public Shared Function FromStringType(Of T As New)(Str As String, Optional DefaultValue As T = Nothing) As Object
         Dim Value As Object = DefaultValue
         If (Value Is Nothing) Then
             Value = New T()
         End If
-        Select Case DefaultValue.GetType.ToString()
+        Select Case Value.GetType.ToString()
             Case "Integer", "System.Int32"
                 Value = ToInt(Str, DefaultValue)
             Case "Long", "System.Int64"
@@ -111,8 +111,8 @@ Public Class TConvertClass
 #Region "       Date/Time"
     ''' <summary>
     ''' Joins the date of Datum and the clock time of Uhrzeit as "dd.MM.yyyy HH:mm:ss" text and
-    ''' parses it again with CDate under the current culture. A part equal to the default Date
-    ''' contributes an empty string.
+    ''' parses it again in that fixed form, whatever the current culture. A part equal to the
+    ''' default Date contributes an empty string; with both default the result is the default Date.
     ''' </summary>
     Public Shared Function MergeDate(Datum As Date, Uhrzeit As Date) As Date
         Dim DatenTeil As String = ""
@@ -120,7 +120,10 @@ Public Class TConvertClass
         MergeDate = New Date()
         If Datum <> Nothing Then DatenTeil = DateToStr(Datum)
         If Uhrzeit <> Nothing Then Zeitteil = TimeToString(Uhrzeit)
-        MergeDate = CDate(DatenTeil & " " & Zeitteil)
+        If DatenTeil & Zeitteil <> "" Then
+            MergeDate = Date.ParseExact(DatenTeil & " " & Zeitteil, {"dd.MM.yyyy HH:mm:ss", "dd.MM.yyyy", "HH:mm:ss"}, CultureInfo.InvariantCulture,
+                                        DateTimeStyles.AllowWhiteSpaces Or DateTimeStyles.NoCurrentDateDefault)
+        End If
     End Function
 
     ''' <summary>

@@ -239,7 +239,8 @@ Public Class TCrystalWindow
             Do
                 Try
                     ' A fresh document is created for each attempt so that a failed Load never
-                    ' leaves a half-loaded document behind.
+                    ' leaves a half-loaded document behind; the previous one is closed first.
+                    RepDoc.Close()
                     RepDoc = New CrystalDecisions.CrystalReports.Engine.ReportDocument
 
                     RepDoc.Load(RptName)
@@ -551,8 +552,9 @@ Public Class TCrystalWindow
     ' Schreibt die gesetzten Parameterfelder in das Files, Diese Datei wird nach aussen übergeben
     ' und kann dann für has Verändern von parametern sein (falls die Vorgaben nicht passen.) 
     Public Function SaveParameterFields(ByVal FileName As String) As Boolean
+        Dim txtfile As TFile = Nothing
         Try
-            Dim txtfile As New TFile(FileName, TFile.FileOpenMode.Create, TFile.FileType.Text, Nothing)
+            txtfile = New TFile(FileName, TFile.FileOpenMode.Create, TFile.FileType.Text, Nothing)
             Dim aussage As String
             Dim value As String
             SaveParameterFields = False
@@ -572,6 +574,7 @@ Public Class TCrystalWindow
             txtfile.Close()
             SaveParameterFields = True
         Catch ex As Exception
+            If txtfile IsNot Nothing Then txtfile.Close()
             SaveParameterFields = False
 
         End Try
@@ -925,7 +928,9 @@ Public Class TCrystalWindow
                             ' give a real value.
                             Boolean.TryParse(Me.ParamDict(CrystalParameterGroupId)(oparam.Name), fieldvalue)
                         Case Else
+                            ' Such a parameter is left as it is rather than given the value of another.
                             NLog.LogManager.GetCurrentClassLogger.Debug("Nicht implementierter Datentyp " & oparam.ValueType.ToString())
+                            Continue For
                     End Select
 
                     DiscreteValue.Value = fieldvalue

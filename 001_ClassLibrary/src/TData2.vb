@@ -32,7 +32,7 @@ Public Class TData2
                 reader.MoveToContent()
                 rootName = reader.LocalName
             End Using
-            Dim serializer As XmlSerializer = New XmlSerializer(GetType(TBaseData).GetNestedTypes().First(Function(t) t.Name = rootName))
+            Dim serializer As XmlSerializer = New XmlSerializer(GetType(TBaseData).GetNestedTypes().Concat(GetType(TData2).GetNestedTypes()).First(Function(t) t.Name = rootName))
             Dim loaded_class As TValue
 
             Using fileStream As FileStream = New FileStream(filename, FileMode.Open)
@@ -48,11 +48,6 @@ Public Class TData2
             Inherits List(Of T)
             Implements TValue
 
-            ''' <summary>
-            ''' m_Value is a separate list from the items in the inherited List(Of T). Add fills the
-            ''' base list, while Value exposes only m_Value.
-            ''' </summary>
-            Private m_Value As List(Of TValue) = Nothing
             Public Function ToNumber() As Decimal Implements TValue.ToNumber
                 ' A list has no single number or text, so both conversions always throw.
                 Throw New Exception("Can not convert TList to TNumber")
@@ -65,18 +60,20 @@ Public Class TData2
                 Return "list"
             End Function
 
+            ''' <summary>
+            ''' The list is its own value: Value gives the items added with Add, and setting it
+            ''' replaces them.
+            ''' </summary>
             Public Property Value Implements TValue.Value
                 Get
-                    Return m_Value
+                    Return Me
                 End Get
                 Set(value)
-                    m_Value = value
+                    Dim items As List(Of T) = CType(value, IEnumerable).Cast(Of T).ToList
+                    Clear()
+                    AddRange(items)
                 End Set
             End Property
-
-            Public Sub New()
-                m_Value = New List(Of TValue)
-            End Sub
 
         End Class
         Public Class TInteger
@@ -102,15 +99,8 @@ Public Class TData2
 
                 End Get
                 Set(value)
-                    Try
-                        ' A value that CLng cannot convert leaves the previous value unchanged,
-                        ' and no error reaches the caller.
-                        m_Value = CLng(value)
-                    Catch ex As Exception
-
-                    End Try
-
-
+                    ' A value that CLng cannot convert throws, and the previous value stays.
+                    m_Value = CLng(value)
                 End Set
             End Property
 
@@ -174,13 +164,7 @@ Public Class TData2
 
                 End Get
                 Set(value)
-                    Try
-                        m_Value = CDec(value)
-                    Catch ex As Exception
-
-                    End Try
-
-
+                    m_Value = CDec(value)
                 End Set
             End Property
         End Class
@@ -205,6 +189,7 @@ Public Class TData2
 
             End Function
 
+            <XmlIgnore()>
             Public Property Value Implements TValue.Value
                 Get
                     ' Money has several parts, so Value returns the object itself.
@@ -212,19 +197,11 @@ Public Class TData2
 
                 End Get
                 Set(value)
-                    Try
-                        ' Parts are assigned in order. If a later part fails, the earlier ones
-                        ' keep their new values and the rest keep their old ones.
-                        OriginalValue = CType(value.OriginalValue, TNumber)
-                        Currency = CType(value.Currency, TString)
-                        SystemValue = CType(value.SystemValue, TNumber)
-
-
-                    Catch ex As Exception
-
-                    End Try
-
-
+                    ' Parts are assigned in order. If a later part fails, the error reaches the
+                    ' caller; the earlier parts keep their new values and the rest their old ones.
+                    OriginalValue = CType(value.OriginalValue, TNumber)
+                    Currency = CType(value.Currency, TString)
+                    SystemValue = CType(value.SystemValue, TNumber)
                 End Set
             End Property
 
@@ -267,6 +244,7 @@ Public Class TData2
 
         End Function
 
+        <XmlIgnore()>
         Property Value Implements TValue.Value
             Get
                 ' An entry has two parts and no single value, so both accessors always throw.
@@ -317,6 +295,7 @@ Public Class TData2
 
         End Function
 
+        <XmlIgnore()>
         Public Property Value Implements TValue.Value
             Get
                 ' ContentStructure is a value type, so this returns a copy. Level and Articles are

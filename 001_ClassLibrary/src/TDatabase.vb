@@ -101,36 +101,41 @@ Public Class TDatabase
         ' The ByRef argument is replaced with a new table, so a table passed in is never filled.
         ReadTable = New DataTable
         reader = DataSetQuery(SelectCommand)
-        Do While (reader.Read())
-            i = 0
-            ' Columns are created from the first row only, so an empty result gives a table with
-            ' no columns. Untyped columns default to String.
-            If (first) Then
-                first = False
+        ' A failed query has been logged by DataSetQuery and leaves the table empty.
+        If reader Is Nothing Then Exit Sub
+        Try
+            Do While (reader.Read())
+                i = 0
+                ' Columns are created from the first row only, so an empty result gives a table with
+                ' no columns. Untyped columns default to String.
+                If (first) Then
+                    first = False
+                    While i < reader.FieldCount
+                        columnname = reader.GetName(i)
+                        ' The same lowercasing must be applied when the columns are created and when
+                        ' rows are filled, or the names will not match.
+                        If ConvertColumnNameToLowerCase Then columnname = columnname.ToLower
+                        Column = New DataColumn(columnname)
+                        ReadTable.Columns.Add(Column)
+                        i += 1
+                    End While
+                End If
+                row = ReadTable.NewRow
+                i = 0
                 While i < reader.FieldCount
                     columnname = reader.GetName(i)
-                    ' The same lowercasing must be applied when the columns are created and when
-                    ' rows are filled, or the names will not match.
                     If ConvertColumnNameToLowerCase Then columnname = columnname.ToLower
-                    Column = New DataColumn(columnname)
-                    ReadTable.Columns.Add(Column)
+                    row(columnname) = reader(i)
                     i += 1
                 End While
-            End If
-            row = ReadTable.NewRow
-            i = 0
-            While i < reader.FieldCount
-                columnname = reader.GetName(i)
-                If ConvertColumnNameToLowerCase Then columnname = columnname.ToLower
-                row(columnname) = reader(i)
-                i += 1
-            End While
 
-            ReadTable.Rows.Add(row)
+                ReadTable.Rows.Add(row)
 
 
-        Loop
-        reader.Close()
+            Loop
+        Finally
+            reader.Close()
+        End Try
     End Sub
 
     Private Sub ReadDBInfos()
@@ -147,7 +152,7 @@ Public Class TDatabase
 
                 If column.ColumnName = "TABLE_NAME" Then
                     Dim tablename As String = row(column)
-                    Dim loadcommand As String = "SELECT * FROM [" & tablename & "]"
+                    Dim loadcommand As String = "SELECT * FROM " & QuoteName(row("TABLE_SCHEMA")) & "." & QuoteName(tablename)
                     Dim loadResult As SqlDataReader = DataSetQuery(loadcommand)
                     Dim schema As DataTable = loadResult.GetSchemaTable
                     Dim ColumnName As String
@@ -243,11 +248,11 @@ Public Class TDatabase
         ' harmless. If the count query fails it yields 0 and CREATE is attempted.
         Databasecount = IntegerQuery("SELECT Count(*) FROM sys.databases WHERE [name]='" & QuoteText(DataBaseName) & "'")
         If Databasecount = 0 Then
-            DoQuery("CREATE DATABASE " & QuoteName(DataBaseName))
+            If Not DoQuery("CREATE DATABASE " & QuoteName(DataBaseName)) Then Return False
         End If
         ' USE switches this connection to the named database, so later queries and ReadDBInfos run
-        ' there. The method returns True even when these DoQuery calls failed.
-        DoQuery("USE " & QuoteName(DataBaseName))
+        ' there. A failed CREATE or USE gives False.
+        If Not DoQuery("USE " & QuoteName(DataBaseName)) Then Return False
         ReadDBInfos()
         Return True
     End Function

@@ -349,9 +349,9 @@ Public Class TFile
     Public Function ReadAllLines() As List(Of String)
         Dim one As String
         Dim ret As New List(Of String)
-        If IsOpen() = True Then
-            ' Ends when ReadLine returns Nothing at end of file; if the file is not open the list
-            ' stays empty.
+        If IsOpen() = True And m_type = FileType.Text Then
+            ' Ends when ReadLine returns Nothing at end of file or on a read error; if the file is
+            ' not open in text mode the list stays empty.
             Do
                 one = ReadLine()
                 If one IsNot Nothing Then
@@ -364,10 +364,10 @@ Public Class TFile
 
     ''' <summary>Read ending with a CrLf 
     ''' </summary>
-    ''' <remarks>Returns Nothing at end of file and an empty string on error</remarks>
+    ''' <remarks>Returns Nothing at end of file or on a read error, and an empty string when not open in text mode</remarks>
     Public Function ReadLine() As String
-        ' This empty default is returned when the file is not open, is in binary mode or reading
-        ' fails, so these cases differ from end of file, which gives Nothing.
+        ' This empty default is returned when the file is not open or is in binary mode, so these
+        ' cases differ from end of file, which gives Nothing.
         Dim str As String = ""
         Try
             If (Not IsOpen()) Then
@@ -385,6 +385,7 @@ Public Class TFile
         Catch ex As Exception
             ErrorString = "Error Reading File" & m_file & "failed with Error" & ex.ToString
             LogManager.GetCurrentClassLogger.ErrorException(ErrorString, ex)
+            str = Nothing
         End Try
         Return str
     End Function
@@ -445,11 +446,8 @@ Public Class TFile
         Dim ret As Long = 0
         ' Returns 0 and logs when no file is open.
         If (m_is_open) Then
-            If (m_type = FileType.Binary) Then
-                ret = m_reader.BaseStream.Length
-            Else
-                ret = m_textreader.BaseStream.Length
-            End If
+            ' The stream serves every mode; a reader exists only in Read mode.
+            ret = m_stream.Length
         Else
             ErrorString = "not open" & m_file
             LogManager.GetCurrentClassLogger.Error(ErrorString)

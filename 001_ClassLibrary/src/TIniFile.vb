@@ -68,18 +68,21 @@ Public Class TIniFile
         ret = False
 
         Try
+            ' As in Load, a name without an extension gets ".ini", so Save("app") writes the file
+            ' that Load("app") read.
+            If Path.GetExtension(IniName) = "" Then
+                IniName = IniName & ".ini"
+            End If
             Dim FullPfadName As String
             If PfadAbsolut = False Then
-                ' Unlike Load, no ".ini" is appended here, so Save("app") and Load("app") address
-                ' different files.
                 FullPfadName = TFile.BuildCompleteFileName("etc", IniName)
             Else
                 FullPfadName = IniName
             End If
             ' The file is overwritten as UTF-16 big endian, whatever encoding it was loaded from.
-            Dim sw As New StreamWriter(FullPfadName, False, System.Text.Encoding.BigEndianUnicode)
-            M_ini.Save(sw)
-            sw.Close()
+            Using sw As New StreamWriter(FullPfadName, False, System.Text.Encoding.BigEndianUnicode)
+                M_ini.Save(sw)
+            End Using
             ret = True
         Catch ex As Exception
 
@@ -94,9 +97,10 @@ Public Class TIniFile
         Dim Tmp As String = DefaulValue
 
         Tmp = GetString(section, entry, Tmp)
-        ' TryParse uses the current culture and sets ret to 0 when the text does not parse, so
-        ' invalid text returns 0, not DefaulValue.
-        Double.TryParse(Tmp, ret)
+        ' TryParse uses the current culture; text that does not parse gives DefaulValue back.
+        If Double.TryParse(Tmp, ret) = False Then
+            ret = DefaulValue
+        End If
 
         Return ret
     End Function
@@ -105,9 +109,10 @@ Public Class TIniFile
         Dim ret As Boolean = DefaulValue
         Dim Tmp As String = DefaulValue
         Tmp = GetString(section, entry, Tmp)
-        ' Only "True" or "False", in any case, parse; other text such as "1" returns False, not
-        ' DefaulValue.
-        Boolean.TryParse(Tmp, ret)
+        ' Only "True" or "False", in any case, parse; other text such as "1" returns DefaulValue.
+        If Boolean.TryParse(Tmp, ret) = False Then
+            ret = DefaulValue
+        End If
 
         Return ret
     End Function
@@ -216,12 +221,11 @@ Public Class TIniFile
     End Function
 
     Public Function GetEntryNameList(ByVal section As String) As String()
-        Dim Liste(0) As String
+        Dim Liste(-1) As String
         Dim cfg As IConfig
         Try
             cfg = M_ini.Configs(section)
-            ' On any failure, including a missing section, a one-element array holding Nothing is
-            ' returned.
+            ' On any failure, including a missing section, an empty array is returned.
             Liste = cfg.GetKeys
         Catch ex As Exception
             NLog.LogManager.GetCurrentClassLogger.ErrorException("TIni GetEntryNameList Section: " & section, ex)

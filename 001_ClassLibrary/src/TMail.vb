@@ -42,6 +42,7 @@ Public Class TMail
         If MailBodyFile.Length > 0 Then
             MyFile = New TFile(MailBodyFile, TFile.FileOpenMode.Read, TFile.FileType.Text, Nothing)
             MailContent = MyFile.ReadAllLines
+            MyFile.Close()
         End If
     End Sub
 
@@ -49,10 +50,10 @@ Public Class TMail
     Public Function SendEMail(ByVal Empfaenger As String, ByVal Betreff As String, ByVal Anlage As String, ByVal MailText As List(Of String), Optional ByVal AnlageType As String = "text/plain") As Boolean
         Dim ReturnValue As Boolean = False
         Dim Attchment As System.Net.Mail.Attachment
-        Dim EMailClient As SmtpClient
+        Dim EMailClient As SmtpClient = Nothing
         Dim ZeileMailText As String
         Dim iLines As Integer
-        Dim Mail As MailMessage
+        Dim Mail As MailMessage = Nothing
         Dim AnlagenListe() As String
         Dim eAnlage As String
 
@@ -147,6 +148,14 @@ Public Class TMail
             ReturnValue = True
         Catch ex As Exception
             NLog.LogManager.GetCurrentClassLogger().ErrorException("Error Sending mail:" & ex.Message, ex)
+        Finally
+            ' The attachments are disposed themselves, which closes their files (Mono's message
+            ' leaves them open); the client closes its connection.
+            If Mail IsNot Nothing Then
+                Mail.Attachments.Dispose()
+                Mail.Dispose()
+            End If
+            If EMailClient IsNot Nothing Then EMailClient.Dispose()
         End Try
         ' Any failure, such as a bad address, a missing attachment file or a server error, is
         ' logged and gives False.

@@ -200,9 +200,9 @@ Public Class TMyIniFile
         Dim ReturnValue As Boolean = False
         Try
             ' An index out of range gives False instead of an exception. The section tables are
-            ' not rebuilt here, so indexes past Index stay one too high until a later call runs
-            ' CalcSections.
+            ' rebuilt, since every line past Index moves up by one.
             m_Lines.RemoveAt(Index)
+            CalcSections()
             ReturnValue = True
         Catch ex As Exception
 
@@ -236,6 +236,8 @@ Public Class TMyIniFile
                     m_Lines.Add("")
                 End While
                 m_Lines(Index) = value
+                ' The line may be a section header, or lines were added, so the tables are rebuilt.
+                CalcSections()
             Catch ex As Exception
 
             End Try
@@ -444,6 +446,7 @@ Public Class TMyIniFile
         Try
             Dim MyFile As TFile
             MyFile = New TFile(m_FileName, TFile.FileOpenMode.Create, TFile.FileType.Text, Nothing)
+            If Not MyFile.IsOpen() Then Return False
 
             For Each Line In Me.m_Lines
                 MyFile.WriteLine(Line)
@@ -476,7 +479,8 @@ Public Class TMyIniFile
             m_FileName = FileName
             Return True
         Catch ex As Exception
-
+            ' The tables must follow the cleared lines, or later lookups index past them.
+            CalcSections()
         End Try
         Return ReturnValue
     End Function

@@ -33,6 +33,8 @@ Public Class TNetDB
         CB.UserID = User
         CB.Password = Password
         Dim ConnString As String = CB.ConnectionString
+        'closes an old open connection
+        Close()
         m_Connection = New SqlConnection(ConnString)
         Try
             m_Connection.Open()

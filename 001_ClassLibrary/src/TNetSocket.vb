@@ -182,8 +182,8 @@ Public Class TNetSocket
     '
     Public Sub ResetSocket()
         'wenn wir noch eine Verbindung zur Kasse haben, schliessen wir sie... auch clear anderer variablen.... mal schaun ob es hilft
-        If InternalClient.Connected Then
-            InternalClient.Close()
+        If m_Client IsNot Nothing Then
+            m_Client.Close()
             m_Client = Nothing
         End If
         m_streamr = Nothing
@@ -209,7 +209,8 @@ Public Class TNetSocket
             Do
                 'Zeichenweise lesen... und auf das Endezeichen Chr(6) warten 
 
-                InternalStreamReader.Read(Buffer, 0, 1)
+                ' Nothing read means the peer closed the connection.
+                If InternalStreamReader.Read(Buffer, 0, 1) = 0 Then Exit Do
                 ' AktIX counts every read, skipped and marker characters included, so at most 1001
                 ' characters are read.
                 AktIX += 1
@@ -282,9 +283,9 @@ Public Class TNetSocket
                 ReDim ByteBuffer(8191)
                 ' The whole array is decoded on each pass, so a UTF-8 character split across two
                 ' reads comes out whole. Reading stops once the text contains the closing
-                ' "</fortythreedataexchange>" tag.
+                ' "</fortythreedataexchange>" tag, or when the peer has closed the connection.
                 ReturnValue = System.Text.Encoding.UTF8.GetString(ByteArray)
-            Loop Until ReturnValue.Contains("</fortythreedataexchange>")
+            Loop Until ReturnValue.Contains("</fortythreedataexchange>") Or NumBytesRead = 0
         Catch ex As Exception
             ' A read timeout lands here, and the text decoded so far is returned.
             NLog.LogManager.GetCurrentClassLogger().ErrorException("Error in ReceiveNewSocket", ex)

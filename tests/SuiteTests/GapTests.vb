@@ -27,7 +27,9 @@ Public Class GapTests
             Assert.True(Ini.GetBoolean("Shop", "Open"))
             Assert.Equal("none", Ini.GetString("Other", "Name", "none"))
             Assert.True(Ini.SetString("Other", "Printer", "PDF"))
-            Assert.True(Ini.Save("shop.ini"))
+            Assert.Empty(Ini.GetSectionLines("Fehlt"))
+            Assert.Empty(New TIniFile().GetSectionLines("Shop"))
+            Assert.True(Ini.Save("shop"))
             Dim Again As New TIniFile
             Assert.True(Again.Load(Path.Combine(Env.Folder, "etc/shop.ini"), True))
             Assert.Equal({"Shop", "Other"}, Again.GetSections)
@@ -108,6 +110,14 @@ Public Class GapTests
                 Assert.IsType(Value.GetType, Loaded)
                 Assert.Equal(Value.Value, Loaded.Value)
             Next
+            ' The test routine saves a level holding one article.
+            Call New TData2.test().b()
+            Dim Level As TData2.TZwangEbene = TBaseData.LoadXML("zwang.xml")
+            Assert.Equal(1L, Level.Content.Level.Value)
+            Assert.Equal("Plu 200", Level.Content.Articles.Single().Text.Value)
+            Dim List As New TBaseData.TList(Of TBaseData.TInteger)
+            List.Add(Count)
+            Assert.Same(Count, List.Value(0))
         End Using
     End Sub
 End Class

@@ -37,6 +37,7 @@ Public Class LibraryTests
         Dim writer As New TFile(name, TFile.FileOpenMode.Create, TFile.FileType.Text)
         writer.WriteLine("eins")
         writer.WriteLine(2)
+        Assert.Equal(New FileInfo(name).Length, writer.size())
         writer.Close()
 
         File.WriteAllText("var/b.txt", "alt")
@@ -56,6 +57,8 @@ Public Class LibraryTests
         Dim ini As New TMyIniFile
 
         Assert.True(ini.Load("app.ini"))
+        Assert.True(ini.RemoveLine(0))
+        Assert.Equal(7, ini.GetEntryValue("Other", "Fehlt", 7))
         Assert.Equal("mail.example.org", ini.GetEntryValue("email", "SERVER", "x"))
         Assert.Equal(25, ini.GetEntryValue("EMail", "Port", 0))
         Assert.True(ini.GetEntryValue("EMail", "Ssl", False))
@@ -80,6 +83,9 @@ Public Class LibraryTests
         Assert.Equal(New Date(1900, 1, 1, 7, 8, 9), TConvertClass.StringToTime("7:8:9"))
         Assert.Equal(moment, TConvertClass.StringToDateTime("3/5/2024 7:08:09 AM"))
         Assert.Equal(moment, TConvertClass.MergeDate(New Date(2024, 3, 5), New Date(1900, 1, 1, 7, 8, 9)))
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Assert.Equal(moment, TConvertClass.MergeDate(New Date(2024, 3, 5), New Date(1900, 1, 1, 7, 8, 9)))
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
 
         Assert.Equal(42, TConvertClass.ToInt("42"))
         Assert.Equal(1234.56, TConvertClass.ToDbl("1.234,56"))
@@ -173,7 +179,18 @@ Public Class LibraryTests
                 Assert.Equal("alt", socket.ReceiveOldSocket())
                 send("<fortythreedataexchange>Käse</fortythreedataexchange>")
                 Assert.Equal("<fortythreedataexchange>Käse</fortythreedataexchange>", socket.ReceiveNewSocket())
+                send("x" & Chr(5) & "halb")
             End Using
+            ' The station closes the connection in the middle of a frame, for each framing.
+            Assert.Equal("halb", socket.ReceiveOldSocket())
+            socket.ResetSocket()
+            Assert.True(socket.SendSocket("neu"))
+            Using station = listener.AcceptTcpClient(), stream = station.GetStream()
+                Assert.Equal("neu", New StreamReader(stream).ReadLine())
+                Dim bytes = System.Text.Encoding.UTF8.GetBytes("<fortythreedataexchange>Kä")
+                stream.Write(bytes, 0, bytes.Length)
+            End Using
+            Assert.Equal("<fortythreedataexchange>Kä", socket.ReceiveNewSocket())
         Finally
             listener.Stop()
         End Try
@@ -231,6 +248,8 @@ Public Class LibraryTests
         Assert.False(missing.IsOpen())
         Assert.Equal("", missing.ReadLine())
         Assert.Null(TFile.GetDirectoryContent("fehlt", "*"))
+        File.WriteAllText("zeilen.txt", "eins")
+        Assert.Empty(New TFile("zeilen.txt", TFile.FileOpenMode.Read, TFile.FileType.Binary).ReadAllLines())
 
         File.WriteAllLines("rules.ini", {"[A]", "Leer=", "Zahl=zwölf", "Flag=1", "Wert=erste", "[B]", "[a]", "Wert=zweite"})
         Dim ini As New TMyIniFile
@@ -241,6 +260,7 @@ Public Class LibraryTests
         Assert.Equal("erste", ini.GetEntryValue("A", "Wert", ""))
         Assert.Equal(0, ini.SectionElementCount("B"))
         Assert.Equal("fehlt", ini.GetEntryValue("C", "Wert", "fehlt"))
+        Assert.False(ini.Save("rules.ini/neu.ini"))
     End Sub
 
     <Fact>
@@ -251,6 +271,7 @@ Public Class LibraryTests
         Assert.True(TConvertClass.ToBoolean("", True))
         Assert.Equal(New DateTime(2000, 1, 1), TConvertClass.StringToDateTime("Unsinn"))
         Assert.Equal(Today, TConvertClass.StringToDate("Archive"))
+        Assert.Equal(New Date(), TConvertClass.MergeDate(Nothing, Nothing))
         Assert.Equal("kein base64!", TCryptString.DeCrypt("kein base64!"))
         Dim number As New TData.TBaseData.TInteger With {.Value = 2.5}
         Assert.Equal(2L, number.AsInteger())
@@ -261,6 +282,7 @@ Public Class LibraryTests
     Public Sub SocketAndMail_FailuresGiveFalseOrEmpty()
         Dim closed As New TNetSocket With {.DestinationIp = "127.0.0.1", .DestinationPort = FreePort()}
         Assert.False(closed.SendSocket("niemand"))
+        closed.ResetSocket()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Try
@@ -274,5 +296,7 @@ Public Class LibraryTests
         Assert.False(mail.SendEMail("chef@example.org", "Test", "", New List(Of String) From {"x"}))
         File.WriteAllText("da.txt", "x")
         Assert.False(mail.SendEMail("chef@example.org", "Test", "da.txt,fehlt.txt", Nothing))
+        ' The attachment file is closed again.
+        File.Open("da.txt", FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
     End Sub
 End Class

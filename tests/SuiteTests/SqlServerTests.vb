@@ -21,12 +21,14 @@ Public Class SqlServerTests
         Assert.Equal(1.0, Creator.IntegerQuery("SELECT Count(*) FROM sys.database_principals WHERE [name]='" & Login & "'"))
         Assert.True(Creator.DoQuery("CREATE TABLE [kunden] ([id] INT, [name] NVARCHAR(40))"))
         Assert.True(Creator.DoQuery("INSERT INTO [kunden] ([id], [name]) VALUES (1, N'Anna'), (2, N'O''Neil')"))
+        Assert.True(Creator.DoQuery("CREATE TABLE [alt]]kunden] ([nr] INT)"))
         Assert.False(Creator.DoQuery("INSERT INTO [nothere] ([id]) VALUES (1)"))
         Creator.CloseDatabase()
 
         Dim Db As New TDatabase
         Assert.True(Db.OpenDataBase(DataBase, TestEnvironment.SqlServer, True, Login, "Pass'" & DataBase))
         Assert.True(SchemaOf(Db).ContainsKey("kunden"))
+        Assert.True(SchemaOf(Db)("alt]kunden")("nr"))
         Assert.Equal({"id", "name"}, SchemaOf(Db)("kunden").Keys.ToArray)
         Assert.Equal(2.0, Db.IntegerQuery("SELECT COUNT(*) FROM [kunden]"))
         Dim Reader As SqlClient.SqlDataReader = Db.DataSetQuery("SELECT [name] FROM [kunden] WHERE [id] = 2")
@@ -38,7 +40,10 @@ Public Class SqlServerTests
         Assert.Equal(2, Table.Rows.Count)
         Assert.Equal("1", Table.Rows(0)("id"))
         Assert.Equal("Anna", Table.Rows(0)("name"))
+        Db.ReadDataTable("SELECT [name] FROM [nothere]", Table)
+        Assert.Equal(0, Table.Rows.Count)
         Db.CloseDatabase()
+        Assert.False(New TDatabase().CreateDatabase("", TestEnvironment.SqlServer, True, TestEnvironment.SqlUser, TestEnvironment.SqlPassword))
     End Sub
 
     <Fact>
