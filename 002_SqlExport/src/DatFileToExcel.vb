@@ -62,8 +62,9 @@ Public Class DatFileToExcel
             DataGrid.Rows.Clear()
 
             ' Dropping to one column also drops every header mapped by double-click, so mappings
-            ' are lost on each file selection.
+            ' are lost on each file selection. The counter follows the grid.
             DataGrid.ColumnCount = 1
+            ColumnCounter.Value = 1
             DataGrid.Rows(0).Selected = True
 
             ' Cells are only written by code; the user cannot edit values before export.
@@ -277,12 +278,9 @@ Public Class DatFileToExcel
                 ' previous files.
                 For Each aFileName In FileNames
 
-                    ' Mid is 1-based while LastIndexOf is 0-based, so +2 starts just after the
-                    ' last "P". The next line drops the last two characters, so "P4711.A" gives
-                    ' "4711".
-                    plu = Mid(aFileName, aFileName.LastIndexOf("P") + 2)
-                    'Endung wegschneiden
-                    plu = Mid(plu, 1, plu.Length - 2)
+                    ' The file name without its extension and its leading "P" is the plu, so
+                    ' "P4711.A" gives "4711".
+                    plu = Path.GetFileNameWithoutExtension(aFileName).Substring(1)
 
                     Dat.Load(aFileName)
 
@@ -305,7 +303,7 @@ Public Class DatFileToExcel
             End If
 
         Catch ex As Exception
-            MessageBox.Show("Fehler bei LoadDat_Btn_Click:", ex.Message)
+            MessageBox.Show("Fehler bei LoadDat_Btn_Click: " & ex.Message)
         End Try
 
     End Sub
@@ -360,6 +358,7 @@ Public Class DatFileToExcel
         'Wenn Element in Liste selektiert ist, den Text ins Grid schreiben falls eins selektiert ist:
         'Falls ein Element in der Liste selektiert ist ...
         Dim SelText As String = CType(DatEntryList.SelectedItem, String)
+        If SelText Is Nothing Then Return
 
         'Wenn Element angeklickt wurde, dann löschen ...
         If (SelText = DataGrid.Columns(iCol).HeaderText) Then

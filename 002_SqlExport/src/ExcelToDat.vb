@@ -60,8 +60,8 @@ Public Class ExcelToDat
     End Function
 
     ''' <summary>
-    ''' The dialog result is ignored, so a cancelled dialog also returns True.
-    ''' OpenFileDialog.FileName then keeps its previous value. Only an exception returns False.
+    ''' Returns True when a file was chosen with OK, False on cancel or when an exception is
+    ''' logged.
     ''' </summary>
     Public Function SelectExcelFile() As Boolean
         Dim ParseOK As Boolean = False
@@ -74,8 +74,7 @@ Public Class ExcelToDat
             OpenFileDialog.CheckPathExists = True
             OpenFileDialog.CheckFileExists = True
             OpenFileDialog.DereferenceLinks = False
-            OpenFileDialog.ShowDialog()
-            ParseOK = True
+            ParseOK = (OpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK)
         Catch Ex As Exception
             NLog.LogManager.GetCurrentClassLogger.ErrorException("Fehler bei SelectExcelFile" & Ex.Message, Ex)
             MainWindow.AusgabeDebug("Fehler bei SelectExcelFile" & Ex.Message)
@@ -150,9 +149,8 @@ Public Class ExcelToDat
         Dim Row, Column As Integer
         Dim ExcelFilePath As String
         Try
-            ' Repeats only while SelectExcelFile returns False, i.e. when it threw.
-            Do
-            Loop Until SelectExcelFile() = True
+            ' A cancelled or failed file selection ends the import.
+            If SelectExcelFile() = False Then Exit Sub
 
             ExcelFilePath = OpenFileDialog.FileName
             ' HDR=No makes the sheet's first row come back as data, so row 0 holds the column
@@ -172,15 +170,18 @@ Public Class ExcelToDat
             ExcelConnection.Close()
 
             If ExcelSheets.Count < 1 Then Exit Sub
-            Dim SelectExcelSheetForm As New SelectExcelSheet
-            SelectExcelSheetForm.SetList(ExcelSheets)
-            ' Only OK with a non-empty sheet name leaves this loop.
-            Do
-                If SelectExcelSheetForm.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                    TableName = SelectExcelSheetForm.DataSheets.Items(SelectExcelSheetForm.DataSheets.SelectedIndex).ToString
-                    If TableName.Length > 0 Then Exit Do
-                End If
-            Loop
+            Using SelectExcelSheetForm As New SelectExcelSheet
+                SelectExcelSheetForm.SetList(ExcelSheets)
+                ' OK with a non-empty sheet name leaves this loop; a closed dialog ends the import.
+                Do
+                    If SelectExcelSheetForm.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                        TableName = SelectExcelSheetForm.DataSheets.Items(SelectExcelSheetForm.DataSheets.SelectedIndex).ToString
+                        If TableName.Length > 0 Then Exit Do
+                    Else
+                        Exit Sub
+                    End If
+                Loop
+            End Using
 
             ' The sheet name is bracket-quoted, so any "]" inside it is doubled. Example: a]b
             ' becomes [a]]b].
@@ -219,7 +220,7 @@ Public Class ExcelToDat
             NLog.LogManager.GetCurrentClassLogger.ErrorException("Fehler beim öffnen von:" & OpenFileDialog.FileName & vbCrLf & ex.Message, ex)
             MainWindow.AusgabeDebug("Fehler beim öffnen von:" & OpenFileDialog.FileName & vbCrLf & ex.Message)
         End Try
-        ExcelConnection.Close()
+        If ExcelConnection IsNot Nothing Then ExcelConnection.Close()
 
     End Sub
 
@@ -332,10 +333,12 @@ Public Class ExcelToDat
         If SelectedCells.Count > 0 Then
             Screen.Text = "Bitte geben sie den Fill-Wert ein"
             Screen.Label1.Text = "Dieser Wert kommt jede selektierte Zelle"
-            Screen.ShowDialog()
-            For Each SelectedCell In SelectedCells
-                SelectedCell.Value = Screen.GetTableName
-            Next
+            If Screen.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                For Each SelectedCell In SelectedCells
+                    SelectedCell.Value = Screen.GetTableName
+                Next
+            End If
+            Screen.Dispose()
         Else
             MsgBox("Keine Zellen markiert")
         End If
@@ -595,12 +598,12 @@ Public Class ExcelToDat
                 Screen.Text = "Welchen Substring Replacen"
                 Screen.Label1.Text = "Welchen Substring Replacen"
                 ' The same dialog is shown twice, so the first answer must be read before it is
-                ' shown again.
-                Screen.ShowDialog()
+                ' shown again. Closing either one changes nothing.
+                If Screen.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
                 OldValue = Screen.TableName.Text
                 Screen.Text = "Durch welchen String ersetzen"
                 Screen.Label1.Text = "Durch welchen String ersetzen"
-                Screen.ShowDialog()
+                If Screen.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
                 NewValue = Screen.TableName.Text
                 For Each SelectedCell In SelectedCells
                     Value = ""
@@ -614,6 +617,8 @@ Public Class ExcelToDat
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+        Finally
+            Screen.Dispose()
         End Try
     End Sub
 
@@ -638,11 +643,11 @@ Public Class ExcelToDat
             If SelectedCells.Count > 0 Then
                 Screen.Text = "Welchen String Replacen"
                 Screen.Label1.Text = "Welchen String Replacen"
-                Screen.ShowDialog()
+                If Screen.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
                 OldValue = Screen.TableName.Text
                 Screen.Text = "Durch welchen String ersetzen"
                 Screen.Label1.Text = "Durch welchen String ersetzen"
-                Screen.ShowDialog()
+                If Screen.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
                 NewValue = Screen.TableName.Text
                 For Each SelectedCell In SelectedCells
                     Value = ""
@@ -658,6 +663,8 @@ Public Class ExcelToDat
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+        Finally
+            Screen.Dispose()
         End Try
 
     End Sub
@@ -701,7 +708,8 @@ Public Class ExcelToDat
             SelectedCells = DataGrid.SelectedCells
             If SelectedCells.Count > 0 Then
                 For Each SelectedCell In SelectedCells
-                    SelectedCell.Value = Screen.ParseText(SelectedCell.Value.ToString)
+                    ' An empty cell, such as one of the new-row entry, holds Nothing and stays empty.
+                    SelectedCell.Value = Screen.ParseText(Convert.ToString(SelectedCell.Value))
                 Next
             End If
         End If

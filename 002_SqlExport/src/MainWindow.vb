@@ -269,11 +269,11 @@ Public Class MainWindow
 
             If (Section IsNot Nothing) Then
                 Try
-                    strFrom = SetDatePicker("FROM", Section.Get("from", "from=today"))
+                    strFrom = SetDatePicker("FROM", Section.Get("from", "today"))
                 Catch ex As Exception
                 End Try
                 Try
-                    strTo = SetDatePicker("TO", Section.Get("to", "to=today"))
+                    strTo = SetDatePicker("TO", Section.Get("to", "today"))
                 Catch ex As Exception
                 End Try
                 Try
@@ -532,11 +532,10 @@ Public Class MainWindow
         dat2EXCEL.SetPriceMode(Prices)
         dat2EXCEL.SetDatDirectory(SelectPath.Text)
 
-        ' Repeats the file selection until SelectDatFile returns True. The dialog opens only after
-        ' that.
-        Do
-        Loop Until dat2EXCEL.SelectDatFile
-        dat2EXCEL.ShowDialog()
+        ' The dialog is shown only when a file was selected.
+        If dat2EXCEL.SelectDatFile Then
+            dat2EXCEL.ShowDialog()
+        End If
 
     End Sub
 
@@ -591,6 +590,7 @@ Public Class MainWindow
             SpoolerThread.Abort()
             SpoolerThread = Nothing
         End If
+        If LogFile IsNot Nothing Then CloseLogFile()
     End Sub
 
 
@@ -598,23 +598,39 @@ Public Class MainWindow
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Dim strFrom As String = ""
         Dim strTo As String = ""
+        Dim DataPath As String = ""
+        Dim Mandant, Outlet As Integer
+        Dim KeepColumns As Boolean
 
-        ' In archive mode strFrom and strTo stay empty strings when they are passed to the export.
-        If Not (ArchivesOnly.Checked) Then
-            strFrom = TConvertClass.DateToStr(DatePickerFrom.Value)
-            strTo = TConvertClass.DateToStr(DatePickerTo.Value)
+        ' This runs on the worker thread, so the controls are read on the UI thread. In archive
+        ' mode strFrom and strTo stay empty strings when they are passed to the export.
+        Me.Invoke(Sub()
+                      If Not (ArchivesOnly.Checked) Then
+                          strFrom = TConvertClass.DateToStr(DatePickerFrom.Value)
+                          strTo = TConvertClass.DateToStr(DatePickerTo.Value)
 
-        End If
+                      End If
+                      DataPath = SelectPath.Text
+                      Mandant = MandantField.Value
+                      Outlet = OutletField.Value
+                      KeepColumns = KeepColumn.Checked
+                  End Sub)
         EnableWindow(False)
 
-        TSqlExport.DoExportClass.DoWhatIWant(strFrom, strTo, SelectPath.Text, MandantField.Value, OutletField.Value, AutoStart, SystemCurrency, KeepColumn.Checked, CurrencyFaktor)
+        TSqlExport.DoExportClass.DoWhatIWant(strFrom, strTo, DataPath, Mandant, Outlet, AutoStart, SystemCurrency, KeepColumns, CurrencyFaktor)
 
     End Sub
 
     Private Sub BackgroundWorker1_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
+        ' An error that the export did not catch itself is logged like the export's own.
+        If e.Error IsNot Nothing Then
+            NLog.LogManager.GetCurrentClassLogger().ErrorException(e.Error.ToString, e.Error)
+            AusgabeDebug("Export fehlgeschlagen: " & e.Error.Message)
+        End If
         ' After an automatic run the process ends here, so the window is never re-enabled. A run
         ' started with the button re-enables the form instead.
         If (AutoStart = True) Then
+            If LogFile IsNot Nothing Then CloseLogFile()
             End
         End If
         EnableWindow(True)

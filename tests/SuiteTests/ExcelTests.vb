@@ -108,6 +108,9 @@ Public Class ExcelTests
                End Sub
     End Function
 
+    ''' <summary>What the user does in a file dialog to leave it: presses Cancel.</summary>
+    Private Shared ReadOnly CancelDialog As Action(Of Form) = Sub(dialog) dialog.CancelButton.PerformClick()
+
     ''' <summary>What the user does in the folder dialog: selects the folder and presses OK.</summary>
     Private Shared Function PickFolder(folderName As String) As Action(Of Form)
         Return Sub(dialog)
@@ -249,6 +252,9 @@ Public Class ExcelTests
                   ClickMenu(menu, "RemoveSubstringToolStripMenuItem")
                   For row As Integer = 0 To 3 : grid(1, row).Selected = True : Next
                   ClickMenu(menu, "ReplaceStringToolStripMenuItem")
+                  ' An empty cell, such as one of the new-row entry, stays empty when its number is formatted.
+                  grid.ClearSelection() : grid(2, 4).Selected = True
+                  ClickMenu(menu, "ConvertToNumber_Mnu")
                   ' Rows whose id is empty or not a number go, then the column of the selected cell.
                   ClickMenu(menu, "DeleteAllRowsWithEmptyOrNonNumericIDFieldToolStripMenuItem")
                   grid.ClearSelection() : grid(2, 0).Selected = True
@@ -258,9 +264,40 @@ Public Class ExcelTests
               End Sub,
               Answer("a-b"),
               Answer("-"), Answer(""),
-              Answer("ab"), Answer("X"))
+              Answer("ab"), Answer("X"),
+              Sub(screen) Find(Of Button)(screen, "Accept_Btn").PerformClick())
 
         Assert.Equal({"1;X", "4;a-b"}, rows)
+    End Sub
+
+    <Fact>
+    Public Sub CancelledDialogs_ChangeNothing()
+        File.WriteAllText("articles.dat", "id=1" & vbTab & "name=Alt" & vbLf)
+        Dim rows As String() = Nothing
+
+        ' The dat file choice for Excel is cancelled, then the grid's fill value and Excel file.
+        Dim messages = RunUi(
+            Sub(main)
+                ClickMainMenu(main, "DatFileToolStripMenuItem")
+                ClickMainMenu(main, "DatFileFromGridToolStripMenuItem")
+            End Sub,
+            CancelDialog,
+            TypeFileName(Path.Combine(Folder, "articles.dat")),
+            Sub(form)
+                Dim grid = Find(Of DataGridView)(form, "DataGrid")
+                Find(Of NumericUpDown)(form, "RowCounter").Value = 2
+                grid(0, 0).Value = "7"
+                grid.ClearSelection() : grid(0, 0).Selected = True
+                ClickMenu(grid.ContextMenuStrip.Items, "FillCellsWithValueToolStripMenuItem")
+                Find(Of Button)(form, "ReadExcel_Btn").PerformClick()
+                rows = GridRows(grid)
+                form.Close()
+            End Sub,
+            Sub(dialog) dialog.Close(),
+            CancelDialog)
+
+        Assert.Empty(messages)
+        Assert.Equal({"7"}, rows)
     End Sub
 
     <Fact>

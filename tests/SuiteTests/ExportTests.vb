@@ -29,6 +29,9 @@ Public Class ExportTests
             Dim DataBase As String = TestEnvironment.NewDatabaseName
             Dim Till As String = NewTill(Env, "sql", DataBase)
             Env.RunSqlExport("path=" & Till, "from=archive", "to=archive", "go")
+            ' The second run reads no [default] section, so prices keep their default factor of 100.
+            Dim Ini As String = Path.Combine(Env.Folder, "etc/sqlexport.ini")
+            File.WriteAllText(Ini, File.ReadAllText(Ini).Substring(File.ReadAllText(Ini).IndexOf("[sqlserver]")))
             Env.RunSqlExport("path=" & Till, "from=archive", "to=archive", "go")
             Dim Sales As DataTable = ReadTable(DataBase, "sales")
             Assert.Equal(2, Sales.Rows.Count)
