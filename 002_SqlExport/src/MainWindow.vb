@@ -91,6 +91,8 @@ Public Class MainWindow
         LogFile.AutoFlush = True
     End Sub
     Private Sub CloseLogFile()
+        ' Nothing is open before the first message.
+        If LogFile Is Nothing Then Exit Sub
         LogFile.Close()
         LogFile = Nothing
     End Sub
@@ -590,7 +592,7 @@ Public Class MainWindow
             SpoolerThread.Abort()
             SpoolerThread = Nothing
         End If
-        If LogFile IsNot Nothing Then CloseLogFile()
+        CloseLogFile()
     End Sub
 
 
@@ -630,7 +632,7 @@ Public Class MainWindow
         ' After an automatic run the process ends here, so the window is never re-enabled. A run
         ' started with the button re-enables the form instead.
         If (AutoStart = True) Then
-            If LogFile IsNot Nothing Then CloseLogFile()
+            CloseLogFile()
             End
         End If
         EnableWindow(True)
