@@ -189,13 +189,13 @@ Public Class TConvertClass
     Public Shared Function StringToTime(ByRef str As String) As Date
         Dim d As Date = Now
         Try
-            Dim tagmonatjahr() As String = str.Split(":")
+            Dim stundeminutesekunde() As String = str.Split(":")
             Dim _stunde, _minute, _sekunde As Integer
-            If tagmonatjahr.Length = 3 Then
+            If stundeminutesekunde.Length = 3 Then
 
-                _stunde = CInt(tagmonatjahr(0))
-                _minute = CInt(tagmonatjahr(1))
-                _sekunde = CInt(tagmonatjahr(2))
+                _stunde = CInt(stundeminutesekunde(0))
+                _minute = CInt(stundeminutesekunde(1))
+                _sekunde = CInt(stundeminutesekunde(2))
                 If _stunde >= 0 And _stunde <= 23 _
                     And _minute >= 0 And _minute <= 59 _
                     And _sekunde >= 0 And _sekunde <= 59 Then

@@ -76,7 +76,6 @@ Public Class TCounterFile
         Dim Counter As Integer = 0
         Dim Content As TDynamicDictionary(Of Integer, Dictionary(Of String, String)) = Nothing
         Dim LineContent As Dictionary(Of String, String) = Nothing
-        FileCounterPath = ""
         FileCounterPath = TFile.BuildCompleteFileName(CounterPath, CounterFile)
         Dat.Load(FileCounterPath)
         Content = Dat.GetDatContent()

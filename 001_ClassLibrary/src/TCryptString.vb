@@ -70,15 +70,15 @@ Public Class TCryptString
 
             Dim encrypted As Byte() = System.Convert.FromBase64String(Str)
 
-            ' Step 4: Build the IV and read it from the stream
+            ' Build the IV and read it from the stream
             Dim IV() As Byte
             Dim msDecrypt As System.IO.MemoryStream = New System.IO.MemoryStream(encrypted)
             ReDim IV(IV_Length - 1)
 
-            ' Step 5: read the IV from the stream
+            ' read the IV from the stream
             msDecrypt.Read(IV, 0, IV_Length)
 
-            ' Step 6: parameterize the key
+            ' parameterize the key
             RijndaelCSP.IV = IV
             RijndaelCSP.Key = CryptKey
             Dim decryptor As System.Security.Cryptography.ICryptoTransform = RijndaelCSP.CreateDecryptor()
@@ -88,7 +88,7 @@ Public Class TCryptString
             Dim cleartext As Byte() = New Byte(msDecrypt.Length() - IV_Length) {}
             Dim actualcleartext As Integer = csDecrypt.Read(cleartext, 0, cleartext.Length)
 
-            ' Step 8. Convert to string
+            ' Convert to string
             CryptStr = System.Text.UTF8Encoding.UTF8.GetString(cleartext, 0, actualcleartext)
 
             'All done now

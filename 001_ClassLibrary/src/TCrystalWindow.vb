@@ -231,9 +231,9 @@ Public Class TCrystalWindow
         ' Zunächst einmal alles löschen.
         DatenBank.Clear()
 
-        ' The load is tried up to six times (zählte 0 to 5), with a one second pause after each
+        ' The load is tried up to six times (Versuche 0 to 5), with a one second pause after each
         ' failure, so a locked file can delay this by about six seconds.
-        Dim zählte = 0
+        Dim Versuche = 0
         Dim geladen = False
         If TFile.Exists(RptName) Then
             Do
@@ -249,9 +249,9 @@ Public Class TCrystalWindow
                     ' Fehler 
                     LogManager.GetCurrentClassLogger.ErrorException("Error Loading " & RptName & "Error: " & ex.Message, ex)
                     System.Threading.Thread.Sleep(1000)
-                    zählte += 1
+                    Versuche += 1
                 End Try
-            Loop Until geladen Or zählte > 5
+            Loop Until geladen Or Versuche > 5
 
             CheckTabellen(RepDoc)
 
@@ -726,7 +726,6 @@ Public Class TCrystalWindow
             For Each col In line.Split(New Char() {seperator})
                 Datatable.Columns.Add(col.Trim)
             Next
-            Dim Row As DataRow = Datatable.NewRow
             Do While sr.Peek > -1
                 line = sr.ReadLine()
                 Datatable.Rows.Add(line.Split(seperator))
@@ -791,7 +790,6 @@ Public Class TCrystalWindow
             info.LogonProperties = logonAttributes.Collection
 
             For Each rptTable As CrystalDecisions.CrystalReports.Engine.Table In Report.Database.Tables
-                Dim TableName As String = rptTable.Name
                 rptTable.LogOnInfo.ConnectionInfo = info
                 rptTable.ApplyLogOnInfo(rptTable.LogOnInfo)
             Next
@@ -836,7 +834,7 @@ Public Class TCrystalWindow
                     FileName = TFile.BuildCompleteFileName(OdbcPath, TableName.Replace("_txt", ".txt"))
                     textDatatable = GetDataTable(FileName, ";")
                     Dim cnt = 0
-                    For Each col As DataRow In textDatatable.Rows
+                    For Each fileRow As DataRow In textDatatable.Rows
                         Try
                             ' DatenBank must already hold this table from ReadTabellen, otherwise
                             ' the lookup fails.
@@ -847,7 +845,7 @@ Public Class TCrystalWindow
                                 ' A file missing a report column, or a value the column type
                                 ' cannot take, makes this row be logged and skipped. The logged
                                 ' count is the number of good rows before it.
-                                textrow(helpColName) = col(helpColName)
+                                textrow(helpColName) = fileRow(helpColName)
                             Next
                             DatenBank.Tables(TableName).Rows.Add(textrow)
                             cnt += 1
@@ -898,8 +896,6 @@ Public Class TCrystalWindow
     Private Sub FillParamaterFields(ByRef Report As ReportDocument)
 
         Dim manyValues As New CrystalDecisions.Shared.ParameterValues
-        Dim DiscretValues As New CrystalDecisions.Shared.ParameterValues
-        Dim Filters As New CrystalDecisions.Shared.ParameterDiscreteValue
         Dim DiscreteValue As New CrystalDecisions.Shared.ParameterDiscreteValue
         Dim fieldvalue As Object = Nothing
         For Each oparam As ParameterFieldDefinition In Report.DataDefinition.ParameterFields
@@ -977,12 +973,12 @@ Public Class TCrystalWindow
     ''' </summary>
     Private Sub TranslateFormulaAndLng(ByRef Report As ReportDocument)
         Dim LngFileNameEng As String
-        Dim LngFileNameIti As String
+        Dim LngFileNameLanguage As String
 
         Dim ErrString As String
 
         Dim LngIniEng As TIniFile = Nothing
-        Dim LngIniIti As TIniFile = Nothing
+        Dim LngIniLanguage As TIniFile = Nothing
 
 
         LngFileNameEng = Me.m_Ini_Name.Replace(".ini", ".lng")
@@ -998,17 +994,17 @@ Public Class TCrystalWindow
         End If
 
 
-        LngFileNameIti = Me.m_Ini_Name.Replace(".ini", "." + Me.Language)
-        If TFile.Exists(LngFileNameIti) Then
+        LngFileNameLanguage = Me.m_Ini_Name.Replace(".ini", "." + Me.Language)
+        If TFile.Exists(LngFileNameLanguage) Then
 
-            LngIniIti = New TIniFile
-            If LngIniIti.Load(LngFileNameIti, True) Then
+            LngIniLanguage = New TIniFile
+            If LngIniLanguage.Load(LngFileNameLanguage, True) Then
                 'ok gefunden nichts weiteres zu tun
             Else
-                LngFileNameIti = ""
+                LngFileNameLanguage = ""
             End If
         Else
-            LngFileNameIti = ""
+            LngFileNameLanguage = ""
         End If
 
         Dim FormulaField As Global.CrystalDecisions.CrystalReports.Engine.FormulaFieldDefinition
@@ -1034,8 +1030,8 @@ Public Class TCrystalWindow
                     fieldText = LngIniEng.GetString(section, fieldname, fieldText)
                 End If
 
-                If Not LngFileNameIti = "" Then
-                    fieldText = LngIniIti.GetString(section, fieldname, fieldText)
+                If Not LngFileNameLanguage = "" Then
+                    fieldText = LngIniLanguage.GetString(section, fieldname, fieldText)
                 End If
 
                 If Not FormulaField.Text = fieldText And Not (fieldText Is Nothing) Then

@@ -6,13 +6,13 @@ Imports NLog
 Public Class TData2
     Class TBaseData
 
-        Public Shared Sub SaveXML(ByVal SomeRandomClass As TValue, ByVal filename As String)
+        Public Shared Sub SaveXML(ByVal Value As TValue, ByVal filename As String)
             Try
-                Dim serializer As XmlSerializer = New XmlSerializer(SomeRandomClass.GetType())
+                Dim serializer As XmlSerializer = New XmlSerializer(Value.GetType())
 
                 ' FileMode.Create replaces an existing file of the same name.
                 Using fileStream As FileStream = New FileStream(filename, FileMode.Create)
-                    serializer.Serialize(fileStream, SomeRandomClass)
+                    serializer.Serialize(fileStream, Value)
                     fileStream.Close()
                 End Using
 

@@ -44,7 +44,7 @@ Public Class TDatabase
             DBKommando.connection = Connection
             ' The affected-row count is not used, and success only means that no exception
             ' occurred.
-            Dim rows As Integer = DBKommando.executenonquery
+            DBKommando.executenonquery()
             ret = True
         Catch ex As Exception
             ErrorString = "error in DoQuery! sql command >" & str & "< failed with Error" & ex.ToString
@@ -188,7 +188,7 @@ Public Class TDatabase
         ' ignored.
         stringBuilder.IntegratedSecurity = Not LoginUsePassword
 
-        Dim connectionString As String = CStr(stringBuilder.ConnectionString)
+        Dim connectionString As String = stringBuilder.ConnectionString
 
         Connection = New SqlConnection(connectionString)
         Try
@@ -229,7 +229,7 @@ Public Class TDatabase
         stringBuilder.IntegratedSecurity = Not MasterLoginUsePassword
         stringBuilder.UserID = MasterLoginName
         stringBuilder.Password = MasterLoginPassword
-        connectionString = CStr(stringBuilder.ConnectionString)
+        connectionString = stringBuilder.ConnectionString
 
 
         Connection = New SqlConnection(connectionString)

@@ -355,7 +355,7 @@ Public Class TFile
             Do
                 one = ReadLine()
                 If one IsNot Nothing Then
-                    ret.Add(one.Clone)
+                    ret.Add(one)
                 End If
             Loop While one IsNot Nothing
         End If
@@ -394,7 +394,6 @@ Public Class TFile
     ''' <summary>Write directly from memory to file
     ''' </summary>
     Public Sub WriteBlock(ByVal ptr() As Byte, ByVal len As Integer)
-        Dim a As New System.Text.ASCIIEncoding
         Try
 
             If (m_type <> FileType.Binary) Then
@@ -414,8 +413,6 @@ Public Class TFile
     ''' <summary>Read from file to memory
     ''' </summary>
     Public Sub ReadBlock(ByRef ptr() As Byte, ByVal start As Integer, ByVal len As Integer)
-        Dim a As New System.Text.ASCIIEncoding
-        Dim Test() As Char = New Char(len) {}
 
         If (m_type <> FileType.Binary) Then
             ErrorString = "ReadBlock only valid on streams opened binary" + m_file

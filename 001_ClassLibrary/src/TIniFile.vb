@@ -121,10 +121,8 @@ Public Class TIniFile
         Dim ret As String = DefaulString
         Dim section_index As Integer
         Try
-            Dim cfg As IConfig
             section_index = SearchSection(section)
             If section_index >= 0 Then
-                cfg = M_ini.Configs(section_index)
                 Dim value As String = M_ini.Configs(section_index).Get(entry)
                 ' VB compares Nothing as an empty string, so an empty value also falls back to
                 ' DefaulString.
@@ -141,7 +139,7 @@ Public Class TIniFile
     End Function
 
     Public Function SetString(ByVal section As String, ByVal entry As String, ByVal Value As String) As Boolean
-        Dim ret As String = False
+        Dim ret As Boolean = False
         Dim section_index As Integer
         Try
             Dim cfg As IConfig

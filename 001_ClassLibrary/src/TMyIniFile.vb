@@ -421,7 +421,7 @@ Public Class TMyIniFile
                     End If
                     ' Lines left empty after stripping comments are dropped. Lines of spaces only
                     ' are kept, since nothing is trimmed.
-                    If Zeile.Length > 0 Then ReturnValue.Add(CStr(Zeile.Clone))
+                    If Zeile.Length > 0 Then ReturnValue.Add(Zeile)
                 Next
             End If
 

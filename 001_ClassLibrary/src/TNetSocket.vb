@@ -32,7 +32,7 @@ Public Class TNetSocket
 #Region "Ermitteln meiner lokalen IP-Adresse und Standard-Grundeinstellungen, die aber änderbar sein muessen"
 
     Function GetLocalIPs(Optional ByVal GenerateIP As Boolean = False) As String()
-        Dim hostName As String = SystemInformation.ComputerName.ToString()
+        Dim hostName As String = SystemInformation.ComputerName
         Dim AddressList As Array
         Dim IPS() As String
         Dim p As IPAddress
@@ -69,7 +69,7 @@ Public Class TNetSocket
     End Function
 
     Function GetLocalIP(Optional ByVal GenerateIP As Boolean = False) As String
-        Dim hostName As String = SystemInformation.ComputerName.ToString()
+        Dim hostName As String = SystemInformation.ComputerName
         Dim AddressList As Array
         Dim p As IPAddress
         Dim iPS_ix As Integer
