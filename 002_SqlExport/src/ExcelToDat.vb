@@ -99,14 +99,13 @@ Public Class ExcelToDat
     Private Sub ShowDatContent()
         Dim Line As KeyValuePair(Of Integer, Dictionary(Of String, String))
         Dim Element As KeyValuePair(Of String, String)
-        Dim Key, Value As String
+        Dim Key As String
         Dim ColumnNames As New List(Of String)
         ColumnNames.Clear()
         DatEntryList.Items.Clear()
         For Each Line In DatContent
             For Each Element In Line.Value
                 Key = Element.Key
-                Value = Element.Value
                 If ColumnNames.Contains(Key) = False Then
                     ColumnNames.Add(Key)
                     DatEntryList.Items.Add(Key)
@@ -144,7 +143,6 @@ Public Class ExcelToDat
 
     Private Sub ReadExcel()
         Dim ExcelConnection As OleDbConnection = Nothing
-        Dim TableNameForm As New AskTableNameForm
         Dim TableName As String
         Dim Row, Column As Integer
         Dim ExcelFilePath As String
@@ -349,7 +347,6 @@ Public Class ExcelToDat
         Dim MyCurrentCell As DataGridViewCell = DataGrid.CurrentCell
         If MyCurrentCell IsNot Nothing Then
             Dim MyRowIndex As Integer = MyCurrentCell.RowIndex
-            Dim MyCell As DataGridViewCellCollection = DataGrid.Rows(MyRowIndex).Cells
             DataGrid.ClearSelection()
             DataGrid.Rows(MyRowIndex).Selected = True
         End If
@@ -439,7 +436,7 @@ Public Class ExcelToDat
         Dim NewPriceFileName As String
         Dim IDIdx As Integer
         Dim DatFieldName As String
-        Dim DatLevel As Integer
+        Dim ItemID As Integer
         Dim PriceLevel As Integer
         Dim DatFieldValue As String
         Dim DatLineNr As Integer
@@ -535,22 +532,22 @@ Public Class ExcelToDat
                     ' empty price are left out, and an item whose prices are all empty gets no
                     ' file. Example: ID 42 with level 1 = "12,50" and level 3 empty gives P42.1
                     ' with one line: id 1, level 1, price 1250.
-                    For Each DatLevel In PriceContent.Keys
+                    For Each ItemID In PriceContent.Keys
                         LineCount = 1
                         DatContent.Clear()
                         PriceIsEmpty = True
-                        For Each PriceLevel In PriceContent(DatLevel).Keys
-                            If PriceContent(DatLevel).Item(PriceLevel).Length > 0 Then
+                        For Each PriceLevel In PriceContent(ItemID).Keys
+                            If PriceContent(ItemID).Item(PriceLevel).Length > 0 Then
                                 DatContent(LineCount).Add("id", LineCount)
                                 DatContent(LineCount).Add("level", PriceLevel)
-                                DatContent(LineCount).Add("price", PriceContent(DatLevel).Item(PriceLevel))
+                                DatContent(LineCount).Add("price", PriceContent(ItemID).Item(PriceLevel))
                                 PriceIsEmpty = False
                                 LineCount += 1
                             End If
                         Next
                         If PriceIsEmpty = False Then
                             Dat.SetDatContent(DatContent)
-                            Dat.Save(NewPriceFileName & "\P" & DatLevel & ".1")
+                            Dat.Save(NewPriceFileName & "\P" & ItemID & ".1")
                         End If
                     Next
                 End If

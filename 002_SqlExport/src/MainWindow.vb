@@ -65,8 +65,7 @@ Public Class MainWindow
             Me.Invoke(d, (New Object() {str}))
 
         Else
-            Dim DateFromString = DateTime.Now
-            Dim Text As String = TConvertClass.DateTimeToStr(DateFromString) & " / " & str
+            Dim Text As String = TConvertClass.DateTimeToStr(DateTime.Now) & " / " & str
             ' The log file is opened on the first message and appends, relative to the working
             ' directory.
             If (LogFile Is Nothing) Then
@@ -108,15 +107,15 @@ Public Class MainWindow
     ''' below it. Any error leaves both fields unchanged.
     ''' </summary>
     Private Sub SetSelectPath(ByVal str As String)
-        Dim strHuge As String
+        Dim strOutletsIni As String
         Dim IniSource As Config.IniConfigSource
         IniSource = New Config.IniConfigSource
         SelectPath.Text = str
         Try
             IniSource.CaseSensitive = False
-            strHuge = SelectPath.Text & "/etc/outlets.ini"
-            If (TFile.Exists(strHuge)) Then
-                IniSource.Load(strHuge)
+            strOutletsIni = SelectPath.Text & "/etc/outlets.ini"
+            If (TFile.Exists(strOutletsIni)) Then
+                IniSource.Load(strOutletsIni)
                 Dim OutLetSection As Config.IConfig = IniSource.Configs("settings")
                 If OutLetSection Is Nothing Then
                     OutLetSection = IniSource.Configs("Settings")
@@ -553,14 +552,12 @@ Public Class MainWindow
     End Sub
 
     Private Sub ImportDatFileFromGrid(ByVal Prices As Boolean)
-        Dim WhileLoop As Boolean
         Dim Excel2DAT As New ExcelToDat
 
         Excel2DAT.SetDatDirectory(SelectPath.Text)
 
         ' The dialog is shown only when a file was selected.
-        WhileLoop = Excel2DAT.SelectDatFile
-        If WhileLoop = True Then
+        If Excel2DAT.SelectDatFile Then
             Excel2DAT.ShowDialog()
         End If
 
@@ -619,7 +616,7 @@ Public Class MainWindow
                   End Sub)
         EnableWindow(False)
 
-        TSqlExport.DoExportClass.DoWhatIWant(strFrom, strTo, DataPath, Mandant, Outlet, AutoStart, SystemCurrency, KeepColumns, CurrencyFaktor)
+        TSqlExport.DoExportClass.DoExport(strFrom, strTo, DataPath, Mandant, Outlet, AutoStart, SystemCurrency, KeepColumns, CurrencyFaktor)
 
     End Sub
 

@@ -8,7 +8,7 @@ Imports NLog
 
 ''' <summary>
 ''' Exports the till's dat files, of the current shift or of archive days, to SQL Server or as a
-''' GDPdU tax-audit export. DoWhatIWant runs on the BackgroundWorker thread of the main window.
+''' GDPdU tax-audit export. DoExport runs on the BackgroundWorker thread of the main window.
 ''' </summary>
 Public Class DoExportClass
     Public Shared Event DoAusgabeDebug(ByVal str As String)
@@ -40,7 +40,7 @@ Public Class DoExportClass
     ''' From and To empty export the current shift (usr/data), otherwise every archive day
     ''' usr/archive/yyyyMMdd from From to To (dd.MM.yyyy). Errors are logged and end the run.
     ''' </summary>
-    Public Shared Sub DoWhatIWant(ByVal From As String, ByVal [To] As String, ByVal Path As String, ByVal Mandant As Integer, ByVal Outlet As Integer, ByVal AutoStart As Boolean, ByVal SystemCurrency As String, ByVal KeepColumns As Boolean, ByVal CurrencyFaktor As Double)
+    Public Shared Sub DoExport(ByVal From As String, ByVal [To] As String, ByVal Path As String, ByVal Mandant As Integer, ByVal Outlet As Integer, ByVal AutoStart As Boolean, ByVal SystemCurrency As String, ByVal KeepColumns As Boolean, ByVal CurrencyFaktor As Double)
         AusgabeDebug("Export gestartet: von=" & From & " bis=" & [To] & " pfad=" & Path & " mandant=" & Mandant & " outlet=" & Outlet & " währung=" & SystemCurrency & " modus=" & If(IsGdpdu, "gdpdu", "sql"))
         Try
             Dim Tables As SortedDictionary(Of String, ExportTable) = ReadTables(From, [To], Path, Mandant, Outlet, SystemCurrency, CurrencyFaktor)
